@@ -52,6 +52,7 @@ Public Class MyParagraphsList
                 End If
 
                 paragraphs.Add(currentParagraph.paragraph.ParagraphId.ToString(), currentParagraph)
+                docEnvironment.paragraphsMap(currentParagraph.paragraph.ParagraphId.ToString()) = currentParagraph.paragraph
 
                 paragraphNumber = paragraphNumber + 1
             Next

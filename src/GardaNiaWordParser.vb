@@ -59,6 +59,53 @@ Public Class MyTable
     End Function
 
     ''' <summary>
+    ''' The table as a &lt;table&gt; with a &lt;tr&gt; per row and a &lt;td&gt; per cell. A cell's style is
+    ''' its shading and alignment CSS and its borders, falling back to the table's borders.
+    ''' </summary>
+    Public Function GetAsHTML(Optional parProcessingNumbering As Boolean = False) As String
+        Dim result As String = ""
+        Try
+            Dim tableBordersElement As OpenXmlElement = Nothing
+            If table.GetFirstChild(Of TableProperties)() IsNot Nothing Then
+                tableBordersElement = table.GetFirstChild(Of TableProperties)().TableBorders
+            End If
+            Dim tableBorders As MyBorderStyle = GetBordersStyle(tableBordersElement)
+
+            Dim html As String = "<table>"
+            For Each row As TableRow In table.Elements(Of TableRow)()
+                html &= "<tr>"
+                For Each cell As TableCell In row.Elements(Of TableCell)()
+                    Dim cellStyle As String = ""
+                    Dim cellBordersElement As OpenXmlElement = Nothing
+                    If cell.TableCellProperties IsNot Nothing Then
+                        cellStyle = GetStyleFromCellProperties(cell.TableCellProperties)
+                        cellBordersElement = cell.TableCellProperties.TableCellBorders
+                    End If
+                    Dim cellBorders As MyBorderStyle = GetBordersStyle(cellBordersElement)
+                    cellBorders.SetEmptyValuesFromParent(tableBorders)
+                    cellStyle &= cellBorders.GetAsCSSText()
+
+                    html &= "<td style=""" & cellStyle & """>"
+                    For Each element As OpenXmlElement In cell.ChildElements
+                        If TypeOf element Is Paragraph Then
+                            html &= New MyParagraph(environment, element, isInHeader).GetAsHTML(parProcessingNumbering)
+                        ElseIf TypeOf element Is Table Then
+                            html &= New MyTable(environment, element, isInHeader).GetAsHTML(parProcessingNumbering)
+                        End If
+                    Next
+                    html &= "</td>"
+                Next
+                html &= "</tr>"
+            Next
+            result = html & "</table>"
+        Catch ex As Exception
+            ProcessingWord.Log("method MyTable.GetAsHTML exception: " & ex.Message)
+        End Try
+
+        Return result
+    End Function
+
+    ''' <summary>
     ''' Adds a new last row shaped like the current last row, with drawings and runs removed.
     ''' Returns "" on success or ERR_000_EXCEPTION on failure. The new row is handed back
     ''' through parInsertedTableRow.
@@ -331,7 +378,7 @@ Public Class MyTextStyle
         End If
         Dim n As Integer
         If Int32.TryParse(result, n) Then
-            n = CInt(Math.Round(n / parScale, 0))
+            n = CInt(System.Math.Round(n / parScale, 0))
             result = n
         End If
         Return result
@@ -348,7 +395,7 @@ Public Class MyTextStyle
         End If
         Dim n As Integer
         If Int32.TryParse(result, n) Then
-            n = Math.Round(n * parScale, 0)
+            n = System.Math.Round(n * parScale, 0)
             result = n
         End If
         Return result
@@ -372,7 +419,7 @@ Public Class MyTextStyle
         Dim result As String = parFontSize
         Dim size As Integer
         If Int32.TryParse(result, size) Then
-            result = Math.Round(size / 2, 0) + 5
+            result = System.Math.Round(size / 2, 0) + 5
         End If
         Return result
     End Function
@@ -386,7 +433,7 @@ Public Class MyTextStyle
         result = Replace(result.ToLower(), "px", "")
         Dim lenght As Integer
         If Int32.TryParse(result, lenght) Then
-            result = Math.Round((lenght - 5) * 2, 0)
+            result = System.Math.Round((lenght - 5) * 2, 0)
         End If
         Return result
     End Function

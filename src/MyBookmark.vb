@@ -288,7 +288,7 @@ Public Class MyBookmark
 
 
     ' Получение метки по ID
-    Private Function GetBookmarkById(parId As String, ByRef parBookmark As OpenXmlElement) As String
+    Private Function GetBookmarkById(parId As String, ByRef parBookmark As OpenXmlElement, Optional parIsStart As Boolean = True) As String
 
         ' Returns the name only when a BookmarkStart is found. An end, or no match, gives "".
         GetBookmarkById = ""
@@ -299,10 +299,10 @@ Public Class MyBookmark
         ' AlternateContent blocks in the body. The first match wins.
         Try
             ' Проверяем основной документ
-            If TypeOf parBookmark Is BookmarkStart Then
-                parBookmark = environment.document.MainDocumentPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).First()
-            ElseIf TypeOf parBookmark Is BookmarkEnd Then
-                parBookmark = environment.document.MainDocumentPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).First()
+            If parIsStart Then
+                parBookmark = environment.document.MainDocumentPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
+            Else
+                parBookmark = environment.document.MainDocumentPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
             End If
 
             If Not parBookmark Is Nothing Then
@@ -315,10 +315,10 @@ Public Class MyBookmark
 
                 ' Проверяем все заголовки
                 For Each objPart As HeaderPart In environment.document.MainDocumentPart.HeaderParts
-                    If TypeOf parBookmark Is BookmarkStart Then
-                        parBookmark = objPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).First()
-                    ElseIf TypeOf parBookmark Is BookmarkEnd Then
-                        parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).First()
+                    If parIsStart Then
+                        parBookmark = objPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
+                    Else
+                        parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
                     End If
 
                     If Not parBookmark Is Nothing Then
@@ -333,10 +333,10 @@ Public Class MyBookmark
                 ' Проверяем все футеры
                 If parBookmark Is Nothing Then
                     For Each objPart As FooterPart In environment.document.MainDocumentPart.FooterParts
-                        If TypeOf parBookmark Is BookmarkStart Then
-                            parBookmark = objPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).First()
-                        ElseIf TypeOf parBookmark Is BookmarkEnd Then
-                            parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).First()
+                        If parIsStart Then
+                            parBookmark = objPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
+                        Else
+                            parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
                         End If
 
                         If Not parBookmark Is Nothing Then
@@ -353,10 +353,10 @@ Public Class MyBookmark
                 If parBookmark Is Nothing Then
                     If environment.document.MainDocumentPart.RootElement.Descendants(Of AlternateContent)().Count > 0 Then
                         For Each tableRow As AlternateContent In environment.document.MainDocumentPart.RootElement.Descendants(Of AlternateContent)
-                            If TypeOf parBookmark Is BookmarkStart Then
-                                parBookmark = tableRow.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).First()
-                            ElseIf TypeOf parBookmark Is BookmarkEnd Then
-                                parBookmark = tableRow.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).First()
+                            If parIsStart Then
+                                parBookmark = tableRow.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
+                            Else
+                                parBookmark = tableRow.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
                             End If
 
                             If Not parBookmark Is Nothing Then
@@ -405,7 +405,7 @@ Public Class MyBookmark
         GetBookmarkEndById = Nothing
 
         Try
-            GetBookmarkById(parId, GetBookmarkEndById)
+            GetBookmarkById(parId, GetBookmarkEndById, False)
         Catch ex As Exception
             Log("method MyBookmark.GetBookmarkEndById() exception:" & ex.Message)
         End Try

@@ -91,4 +91,52 @@ Public Class MyBorderStyle
         If Me.right = "" Then Me.right = parent.right
     End Sub
 
+    ''' <summary>
+    ''' Set one side from a Word border element (top, bottom, left or right) as a CSS border value:
+    ''' width from w:sz (eighths of a point), style from w:val and colour from w:color. Other
+    ''' elements are ignored.
+    ''' </summary>
+    Public Sub SetFromOpenXMLElement(ByVal parElement As DocumentFormat.OpenXml.OpenXmlElement)
+        Dim border As DocumentFormat.OpenXml.Wordprocessing.BorderType = TryCast(parElement, DocumentFormat.OpenXml.Wordprocessing.BorderType)
+        If border Is Nothing Then Exit Sub
+
+        Dim borderStyle As String = "solid"
+        If border.Val IsNot Nothing Then
+            Select Case border.Val.Value
+                Case DocumentFormat.OpenXml.Wordprocessing.BorderValues.Nil, DocumentFormat.OpenXml.Wordprocessing.BorderValues.None
+                    borderStyle = "none"
+                Case DocumentFormat.OpenXml.Wordprocessing.BorderValues.Double
+                    borderStyle = "double"
+                Case DocumentFormat.OpenXml.Wordprocessing.BorderValues.Dotted
+                    borderStyle = "dotted"
+                Case DocumentFormat.OpenXml.Wordprocessing.BorderValues.Dashed
+                    borderStyle = "dashed"
+            End Select
+        End If
+
+        Dim value As String = borderStyle
+        If borderStyle <> "none" Then
+            If border.Size IsNot Nothing Then
+                value = (border.Size.Value / 8).ToString(System.Globalization.CultureInfo.InvariantCulture) & "pt " & value
+            End If
+            If border.Color IsNot Nothing Then
+                If border.Color.Value.ToLower = "auto" Then
+                    value &= " black"
+                Else
+                    value &= " #" & border.Color.Value
+                End If
+            End If
+        End If
+
+        If TypeOf border Is DocumentFormat.OpenXml.Wordprocessing.TopBorder Then
+            Me.top = value
+        ElseIf TypeOf border Is DocumentFormat.OpenXml.Wordprocessing.BottomBorder Then
+            Me.bottom = value
+        ElseIf TypeOf border Is DocumentFormat.OpenXml.Wordprocessing.LeftBorder Then
+            Me.left = value
+        ElseIf TypeOf border Is DocumentFormat.OpenXml.Wordprocessing.RightBorder Then
+            Me.right = value
+        End If
+    End Sub
+
 End Class

@@ -77,8 +77,8 @@ Public Class MyCell
                 Dim sheetData As DocumentFormat.OpenXml.Spreadsheet.SheetData = worksheet.GetFirstChild(Of DocumentFormat.OpenXml.Spreadsheet.SheetData)()
                 Dim row As DocumentFormat.OpenXml.Spreadsheet.Row
                 ' A missing row is created with the requested index and appended to sheetData.
-                If sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(r) r.RowIndex = iRowIndex).Count <> 0 Then
-                    row = sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(r) r.RowIndex = iRowIndex).First
+                If sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(r) r.RowIndex.Value = iRowIndex).Count <> 0 Then
+                    row = sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(r) r.RowIndex.Value = iRowIndex).First
                 Else
                     ProcessingExcel.Log("new row!")
                     row = New DocumentFormat.OpenXml.Spreadsheet.Row()

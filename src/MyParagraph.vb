@@ -450,6 +450,7 @@ Partial Public Class MyParagraph
                         Else
                             Log("method MyParagraph.Insert() error: xml parse error")
                             ReturnValue = Errors.FunctionErrors.ERR_004_XML_PARSE_ERROR
+                            isContinue = False
                         End If
                     Else
 
@@ -663,10 +664,9 @@ Partial Public Class MyParagraph
         Log("parSource:" & parSource)
 
         Try
-            Dim myGuid As New System.Guid("25336920-03F9-11CF-8FD0-00AA00686F13")
-            ' The object is created from its CLSID and used through the IHTMLDocument2 and
+            ' The object is created from its ProgId and used through the IHTMLDocument2 and
             ' IHTMLDocument3 interfaces.
-            Dim ohtmlDoc As mshtml.HTMLDocument = Activator.CreateInstance(Type.GetTypeFromCLSID(myGuid))
+            Dim ohtmlDoc As mshtml.HTMLDocument = CreateObject("htmlfile")
 
             Dim ohtmlDoc2 As mshtml.IHTMLDocument2 = ohtmlDoc
             Dim ohtmlDoc3 As mshtml.IHTMLDocument3 = ohtmlDoc2
@@ -1082,6 +1082,23 @@ Partial Public Class MyParagraph
         End Try
 
         Log("* method MyParagraph.GetProperties() * end")
+    End Sub
+
+    ''' <summary>
+    ''' Reads numId and ilvl from the numbering properties of a style's or a paragraph's
+    ''' properties; without them both values stay as they are.
+    ''' </summary>
+    Private Sub GetNumbering(ByVal parProperties As OpenXmlElement)
+        If parProperties Is Nothing Then Exit Sub
+        Dim numberingProperties As NumberingProperties = parProperties.GetFirstChild(Of NumberingProperties)()
+        If numberingProperties Is Nothing Then Exit Sub
+
+        If numberingProperties.NumberingId IsNot Nothing Then
+            numberingId = numberingProperties.NumberingId.Val.Value
+        End If
+        If numberingProperties.NumberingLevelReference IsNot Nothing Then
+            numberingLevel = numberingProperties.NumberingLevelReference.Val.Value
+        End If
     End Sub
 
     Private Function GetStyleObject() As Style

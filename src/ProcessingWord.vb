@@ -328,7 +328,7 @@ GET_OUT:
         Dim retVal As String = ""
         Try
             Log("processing HeaderPart: begin")
-            Dim docHeader As HeaderPart = environment.document.MainDocumentPart.HeaderParts.First
+            Dim docHeader As HeaderPart = environment.document.MainDocumentPart.HeaderParts.FirstOrDefault
             If Not (docHeader Is Nothing) Then
                 Log("header.RootElement.ChildElements.Count:" + docHeader.RootElement.ChildElements.Count.ToString)
                 For Each currentChildElement As OpenXmlElement In docHeader.RootElement.ChildElements

@@ -26,7 +26,7 @@ Public Interface IHTMLElementCollection
     ''' Both arguments are optional VARIANTs. The DefaultMember attribute above lets callers write
     ''' collection(index) instead of calling item.
     ''' </summary>
-    <DispId(0)> Function item(<[In](), System.Runtime.InteropServices.Optional(), MarshalAs(UnmanagedType.Struct)> ByVal name As Object, <[In](), System.Runtime.InteropServices.Optional(), MarshalAs(UnmanagedType.Struct)> ByVal index As Object) As <MarshalAs(UnmanagedType.IDispatch)> Object
+    <DispId(0)> Function item(<[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal name As Object = Nothing, <[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal index As Object = Nothing) As <MarshalAs(UnmanagedType.IDispatch)> Object
  
 
 End Interface
@@ -85,8 +85,17 @@ Public Interface IHTMLDocument2
     ''' <summary>
     ''' The array is passed as a SAFEARRAY of VARIANTs.
     ''' </summary>
-    <DispId(&H41E)> Sub write(<[In]> ByVal psarray As Object())
+    <DispId(&H41E)> Sub write(<[In]> ByVal ParamArray psarray As Object())
     <DispId(&H422)> Sub clear()
   
+End Interface
+
+<ComImport, Guid("626FC520-A41E-11CF-A731-00A0C9082637")> _
+Public Interface IHTMLDocument
+End Interface
+
+<ComImport, Guid("3050F55F-98B5-11CF-BB82-00AA00BDCE0B")> _
+Public Interface HTMLDocument
+    Inherits IHTMLDocument2, IHTMLDocument3
 End Interface
 End Namespace
