@@ -704,7 +704,7 @@ Partial Public Class MyParagraph
 
             For Each myElement As mshtml.IHTMLElement In oCol
                 If IsBookmarkTag(myElement) Then
-                    Dim mb As New MyBookmark
+                    Dim mb As New MyBookmark(environment, Nothing)
                     mb.SetFromHTMLElement(myElement, paragraph)
                     Me.paragraph.Append(mb.bookmark)
                 ElseIf Not IsNumberingTag(myElement) Then
@@ -864,10 +864,10 @@ Partial Public Class MyParagraph
                 re.Close()
 
                 ' The whole paragraph element, properties included, is swapped for the parsed one;
-                ' nothing from the old element is merged in.
+                ' nothing from the old element is merged in but its id.
                 paragraph.Parent.ReplaceChild(elem, paragraph)
                 Log("LoadCurrentElement: OK")
-                paragraph.ParagraphId.Value = sParId
+                elem.SetAttribute(New OpenXmlAttribute("w14", "paraId", "http://schemas.microsoft.com/office/word/2010/wordml", sParId))
 
                 Log("set ParagraphId: OK")
                 Log("ChangeAsXML:OK")

@@ -1,0 +1,117 @@
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Wordprocessing
+Imports Xunit
+
+Public Class BookmarkTests
+    Inherits TestBase
+
+    Private Shared Function BookmarkText(doc As WordprocessingDocument, name As String) As String
+        Dim start As BookmarkStart = doc.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().Single(Function(b) b.Name.Value = name)
+        Return String.Concat(start.ElementsAfter().TakeWhile(Function(e) Not TypeOf e Is BookmarkEnd).Select(Function(e) e.InnerText))
+    End Function
+
+    <Fact>
+    Public Sub ReadsNamesAndTextsInStep()
+        Dim target As String = Nothing
+        Dim list As MyBookmarksList = OpenWord(target).GetBookmarksListObject()
+        Dim names As String = "", texts As String = ""
+        Assert.Equal("", list.GetAllBookmarks(names, texts, "|"))
+        Assert.Equal("Client|Name|Name_1|Name_2|Name_4|Row|Del|Html|HeadMark", names)
+        Assert.Equal("ACME|||||R1|Gone||HEAD", texts)
+        Assert.Equal("ACME", list.GetBookmarkText("Client"))
+        Assert.Equal("HEAD", list.GetBookmarkText("HeadMark"))
+        Assert.Equal("", list.GetBookmarkText("Nope"))
+        Assert.Equal(9, list.GetBookmarksCount())
+        Assert.True(list.IsBookmarkExists("Row"))
+        Assert.False(list.IsBookmarkExists("row"))
+        Assert.Equal("Name_1", list.GetBookmarkName(2))
+        Assert.Equal("", list.GetBookmarkName(99))
+    End Sub
+
+    <Fact>
+    Public Sub InsertTextFillsTheNameChainAndListsFilledNames()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim list As MyBookmarksList = word.GetBookmarksListObject()
+        Assert.Equal("", list.InsertBookmarkText("Ann", "Name"))
+        Assert.Equal(Errors.FunctionErrors.ERR_009_BOOKMARK_NOT_FOUND, list.InsertBookmarkText("x", "Nope"))
+        Assert.Equal("Name,Name_1,Name_2", list.GetListInsertedBookmark())
+        Assert.Equal("Client,Name_4,Row,Del,Html,HeadMark", list.GetListNotInsertedBookmark())
+        Using doc = SaveAndReopen(word, target)
+            Assert.Equal("Ann", BookmarkText(doc, "Name"))
+            Assert.Equal("Ann", BookmarkText(doc, "Name_2"))
+            Assert.Equal("", BookmarkText(doc, "Name_4"))
+            ' The run takes the formatting of the run before the bookmark.
+            Dim inserted As Run = doc.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().Single(Function(b) b.Name.Value = "Name").NextSibling(Of Run)()
+            Assert.NotNull(inserted.RunProperties.Bold)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertTextSplitsLinesIntoBreaksAndTabs()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Assert.Equal("", word.GetBookmarksListObject().InsertBookmarkText("Line one" & vbCr & "x" & vbCr & "A" & vbTab & "B and C", "Html"))
+        Using doc = SaveAndReopen(word, target)
+            Dim run As Run = doc.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().Single(Function(b) b.Name.Value = "Html").NextSibling(Of Run)()
+            Assert.Equal("Line oneAB and C", run.InnerText)
+            Assert.Single(run.Elements(Of Break)())
+            Assert.Single(run.Elements(Of TabChar)())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertHtmlAddsAnAltChunkAtTheBookmark()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Assert.Equal("", word.GetBookmarksListObject().InsertBookmarkHtml("<p><b>Bold</b> news</p>", "Html"))
+        Using doc = SaveAndReopen(word, target)
+            ' The chunk goes into a run right after the bookmark start.
+            Dim start As BookmarkStart = doc.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().Single(Function(b) b.Name.Value = "Html")
+            Dim chunk = start.NextSibling(Of Run)().FirstChild
+            Assert.Equal("altChunk", chunk.LocalName)
+            Dim part As AlternativeFormatImportPart = doc.MainDocumentPart.GetPartById(chunk.GetAttribute("id", "http://schemas.openxmlformats.org/officeDocument/2006/relationships").Value)
+            Using reader As New IO.StreamReader(part.GetStream())
+                Assert.Contains("<b>Bold</b> news", reader.ReadToEnd())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeleteTextKeepsTheBookmarkAndDeleteBookmarkRemovesIt()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim list As MyBookmarksList = word.GetBookmarksListObject()
+        Assert.Equal("", list.DeleteTextInBookmark("Del"))
+        Assert.Equal("", list.GetBookmarkText("Del"))
+        Assert.Equal("", list.DeleteBookmark("Client"))
+        Assert.Equal(Errors.FunctionErrors.ERR_009_BOOKMARK_NOT_FOUND, list.DeleteBookmark("Nope"))
+        Assert.Equal(Errors.FunctionErrors.ERR_009_BOOKMARK_NOT_FOUND, list.DeleteTextInBookmark("Nope"))
+        Using doc = SaveAndReopen(word, target)
+            Dim body As Body = doc.MainDocumentPart.Document.Body
+            Assert.Contains("Delete:  end", body.InnerText)
+            Assert.Contains(body.Descendants(Of BookmarkStart)(), Function(b) b.Name.Value = "Del")
+            Assert.DoesNotContain(body.Descendants(Of BookmarkStart)(), Function(b) b.Name.Value = "Client")
+            Assert.DoesNotContain("ACME", body.InnerText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertRowMovesTheBookmarksIntoTheNewRow()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim list As MyBookmarksList = word.GetBookmarksListObject()
+        Assert.Equal("", list.InsertRow(1))
+        Assert.Equal("", list.InsertBookmarkText("R2", "Row"))
+        Assert.Equal(Errors.FunctionErrors.ERR_000_EXCEPTION, list.InsertRow(5))
+        Using doc = SaveAndReopen(word, target)
+            Dim rows = doc.MainDocumentPart.Document.Body.Descendants(Of TableRow)().ToList()
+            Assert.Equal(2, rows.Count)
+            Assert.Equal("R1cell text", rows(0).InnerText)
+            Assert.Empty(rows(0).Descendants(Of BookmarkStart)())
+            Assert.Equal("R2", rows(1).InnerText)
+            Assert.Equal("FFFF00", rows(1).Descendants(Of Shading)().Single().Fill.Value)
+        End Using
+    End Sub
+
+End Class
