@@ -197,8 +197,8 @@ Public Class MyCell
 
     ''' <summary>
     ''' Moves this cell down by parIncrementCount rows and shifts references in its formula.
-    ''' E.g. C5 holding A5*B7+C3 with increment 2 becomes C7 holding A7*B9+C3; C3 stays because
-    ''' only rows at or after the cell's original row 5 move.
+    ''' E.g. rows inserted at 5: C5 holding A5*B7+C3 with increment 2 becomes C7 holding A7*B9+C3;
+    ''' C3 stays because only rows at or after the insert row parStartIndex move.
     ''' </summary>
     Public Function IncrementRowIndex(ByVal parStartIndex As Integer, ByVal parIncrementCount As Integer) As String
         'Increment cellRefence and cellFormula Values
@@ -209,8 +209,8 @@ Public Class MyCell
             currentIndex = 0
             If IsNothing(cell.CellReference) = False Then
                 ProcessingExcel.Log("cell.CellReference:" & cell.CellReference.Value)
-                ' The original row must be read before the reference is rewritten, since it is
-                ' the threshold for the formula below.
+                ' The original row must be read before the reference is rewritten; a cell without
+                ' a reference gets no formula change.
                 currentIndex = MyCell.GetRowIndex(cell.CellReference)
                 cell.CellReference.Value = MyCell.CellReferenceIncrementRow(cell.CellReference, parIncrementCount)
             End If
@@ -227,8 +227,8 @@ Public Class MyCell
                         ProcessingExcel.Log("*CellFormulaValues.Shared")
                         If IsNothing(cell.CellFormula.Reference) = False Then
                             ProcessingExcel.Log("cell.CellFormula.Reference:" & cell.CellFormula.Reference.Value)
-                            ' The shared-formula range uses parStartIndex as its threshold,
-                            ' while the formula text below uses the cell's original row.
+                            ' The shared-formula range uses parStartIndex as its threshold, like
+                            ' the formula text below.
                             cell.CellFormula.Reference.Value = MyCell.CellFormulaIncrementRow(cell.CellFormula.Reference.Value, parStartIndex, parIncrementCount)
                             ProcessingExcel.Log("cell.CellFormula.Reference (new):" & cell.CellFormula.Reference.Value)
                         End If
@@ -243,7 +243,7 @@ Public Class MyCell
                 Dim tmpText As String = cell.CellFormula.Text.ToUpper()
                 ' Upper-casing lets lower-case references match the [A-Z] pattern; the stored
                 ' formula comes back fully upper-cased.
-                cell.CellFormula.Text = MyCell.CellFormulaIncrementRow(cell.CellFormula.Text.ToUpper(), currentIndex, parIncrementCount)
+                cell.CellFormula.Text = MyCell.CellFormulaIncrementRow(cell.CellFormula.Text.ToUpper(), parStartIndex, parIncrementCount)
             End If
 
 

@@ -1,0 +1,239 @@
+Imports System.IO
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Spreadsheet
+Imports Xunit
+
+Public Class ExcelTests
+    Inherits TestBase
+
+    Private Shared Function Sheet(doc As SpreadsheetDocument) As Worksheet
+        Return doc.WorkbookPart.WorksheetParts.First(Function(p) p.Uri.OriginalString.EndsWith("sheet1.xml")).Worksheet
+    End Function
+
+    Private Shared Function CellOf(doc As SpreadsheetDocument, reference As String) As Cell
+        Return Sheet(doc).Descendants(Of Cell)().Single(Function(c) c.CellReference.Value = reference)
+    End Function
+
+    <Fact>
+    Public Sub OpenSaveCloseWritesTheDownloadCopy()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        excel.GetWorkSheetObjectByIndex(0, "").GetCellObjectByRef("C1").InsertText("Saved")
+        Using doc = SaveAndReopen(excel, target)
+            Assert.Equal("Saved", CellOf(doc, "C1").CellValue.Text)
+            Assert.True(doc.WorkbookPart.Workbook.CalculationProperties.FullCalculationOnLoad.Value)
+        End Using
+        Assert.Equal(Errors.FunctionErrors.ERR_007_FILE_NOT_FOUND, New ProcessingExcel().OpenDocument(Path.Combine(folder, "none.xlsx"), NewPath("xlsx"), ""))
+    End Sub
+
+    <Fact>
+    Public Sub StreamModeWritesTheWorkbookToTheResponse()
+        Dim excel As New ProcessingExcel()
+        Dim target As String = NewPath("xlsx")
+        Assert.Equal("", excel.OpenDocument(Fixture("template.xlsx"), target, "", True))
+        excel.GetWorkSheetObjectByName("Data", "").GetCellObjectByRef("C1").InsertText("Streamed")
+        Dim response As New FakeResponse()
+        Assert.Equal("", excel.SaveDocumentToResponse(response))
+        Using doc = SpreadsheetDocument.Open(New MemoryStream(response.written), False)
+            Assert.Equal("Streamed", CellOf(doc, "C1").CellValue.Text)
+        End Using
+        Using doc = SpreadsheetDocument.Open(target, False)
+            Assert.DoesNotContain(Sheet(doc).Descendants(Of Cell)(), Function(c) c.CellReference.Value = "C1")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WorksheetsByIndexAndName()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim err As String = ""
+        Assert.NotNull(excel.GetWorkSheetObjectByIndex(1, err))
+        Assert.NotNull(excel.GetWorkSheetObjectByName("Other", err))
+        Assert.Equal("", err)
+        Assert.Null(excel.GetWorkSheetObjectByIndex(2, err))
+        Assert.Equal("worksheet NOT FOUND!", err)
+        err = ""
+        Assert.Null(excel.GetWorkSheetObjectByName("Nope", err))
+        Assert.Equal("worksheet NOT FOUND!", err)
+        excel.CloseDocument()
+    End Sub
+
+    <Fact>
+    Public Sub CellsTakeTextNumbersDatesFormulasAndHyperlinks()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        Assert.Equal("", sheet1.GetCellObjectByName("total").InsertInteger(61))
+        Assert.Equal("", sheet1.GetCellObjectByRef("C2").InsertText("  a" & vbTab & "b" & vbCr & "c "))
+        Assert.Equal("", sheet1.GetCellObjectByRef("C3").InsertNumber(1234.5))
+        Assert.Equal("", sheet1.GetCellObjectByRef("C4").InsertDate(New Date(2020, 4, 2)))
+        Assert.Equal("", sheet1.GetCellObjectByRef("D2").InsertFormula("SUM(C2:C3)"))
+        Assert.Equal("", sheet1.GetCellObjectByRef("C6").InsertHyperlink("Site", "http://example.org/"))
+        Assert.Equal(Errors.FunctionErrors.ERR_000_EXCEPTION, sheet1.GetCellObjectByRef("C7").InsertHyperlink("Bad", "not a uri"))
+
+        Using doc = SaveAndReopen(excel, target)
+            Assert.Equal("61", CellOf(doc, "B5").CellValue.Text)
+            Assert.Equal(CellValues.Number, CellOf(doc, "B5").DataType.Value)
+            Assert.Equal("a b c", CellOf(doc, "C2").CellValue.Text)
+            Assert.Equal(CellValues.String, CellOf(doc, "C2").DataType.Value)
+            Assert.Equal("1234.5", CellOf(doc, "C3").CellValue.Text)
+            Assert.NotEqual("", CellOf(doc, "C4").CellValue.Text)
+            Assert.Equal("SUM(C2:C3)", CellOf(doc, "D2").CellFormula.Text)
+            Dim link As Hyperlink = Sheet(doc).Descendants(Of Hyperlink)().Single(Function(h) h.Reference.Value = "C6")
+            Assert.Equal("http://example.org/", Sheet(doc).WorksheetPart.HyperlinkRelationships.Single(Function(r) r.Id = link.Id.Value).Uri.ToString())
+            ' New cells go into their row in column order.
+            Assert.Equal({"A2", "B2", "C2", "D2"}, Sheet(doc).Descendants(Of Row)().Single(Function(r) r.RowIndex.Value = 2UI).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopiesStyleFormatAndFormulaFromAnotherCell()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        Dim cell As MyCell = sheet1.GetCellObjectByRef("C5")
+        Assert.Equal("", cell.CopyStyle("A1"))
+        Assert.Equal("", cell.CopyFormat("A5"))
+        Assert.Equal("", cell.CopyCellFormula("B5", "C5"))
+        Using doc = SaveAndReopen(excel, target)
+            Dim copied As Cell = CellOf(doc, "C5")
+            Assert.Equal(1UI, copied.StyleIndex.Value)
+            Assert.Equal(CellValues.String, copied.DataType.Value)
+            Assert.Equal("SUM(B2:B4)", copied.CellFormula.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StyleChangesReachOnlyTheCell()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        Dim style As MyCellStyle = sheet1.GetCellObjectByRef("A1").GetStyleObject()
+        Assert.Equal("", style.SetFontItalic())
+        Assert.Equal("", style.SetFontUnderlined())
+        Assert.Equal("", style.SetFontColor("FF0000"))
+        Assert.Equal("", style.SetFontSize(14))
+        Assert.Equal("", style.SetFontName("Arial"))
+        Assert.Equal("", style.SetFill("FFFF00"))
+        Assert.Equal("", style.SetHorizontalAlignment("center"))
+        Assert.Equal("", style.SetVerticalAlignment("top"))
+        Assert.Equal("", style.SetBorder("000000"))
+        Dim plain As MyCellStyle = sheet1.GetCellObjectByRef("A2").GetStyleObject()
+        Assert.Equal("", plain.SetFontBold())
+
+        Using doc = SaveAndReopen(excel, target)
+            Dim styles As Stylesheet = doc.WorkbookPart.WorkbookStylesPart.Stylesheet
+            Dim formatOf = Function(reference As String) CType(styles.CellFormats.ElementAt(CInt(CellOf(doc, reference).StyleIndex.Value)), CellFormat)
+            Dim fontOf = Function(reference As String) CType(styles.Fonts.ElementAt(CInt(formatOf(reference).FontId.Value)), Font)
+
+            ' B1 shared A1's bold style and keeps it unchanged.
+            Assert.Equal(1UI, CellOf(doc, "B1").StyleIndex.Value)
+            Assert.Null(fontOf("B1").Italic)
+            Dim font As Font = fontOf("A1")
+            Assert.NotNull(font.Bold)
+            Assert.NotNull(font.Italic)
+            Assert.NotNull(font.Underline)
+            Assert.Equal("FFFF0000", font.Color.Rgb.Value)
+            Assert.Equal(14.0, font.FontSize.Val.Value)
+            Assert.Equal("Arial", font.FontName.Val.Value)
+            Assert.Equal("FFFFFF00", styles.Fills.ElementAt(CInt(formatOf("A1").FillId.Value)).Descendants(Of ForegroundColor)().Single().Rgb.Value)
+            Assert.Equal(HorizontalAlignmentValues.Center, formatOf("A1").Alignment.Horizontal.Value)
+            Assert.Equal(VerticalAlignmentValues.Top, formatOf("A1").Alignment.Vertical.Value)
+            Assert.Equal("FF000000", styles.Borders.ElementAt(CInt(formatOf("A1").BorderId.Value)).Descendants(Of Color)().First().Rgb.Value)
+            ' A cell without a style gets its own.
+            Assert.NotNull(fontOf("A2").Bold)
+            Assert.Null(CellOf(doc, "B2").StyleIndex)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NumberFormatIsAddedOnceAndReused()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        Assert.Equal("", sheet1.GetCellObjectByRef("B2").GetStyleObject().SetNumberFormat("0.00"))
+        Assert.Equal("", sheet1.GetCellObjectByRef("B3").GetStyleObject().SetNumberFormat("0.000"))
+        Assert.Equal("", sheet1.GetCellObjectByRef("B4").GetStyleObject().SetNumberFormat("0.00"))
+        Using doc = SaveAndReopen(excel, target)
+            Dim styles As Stylesheet = doc.WorkbookPart.WorkbookStylesPart.Stylesheet
+            Assert.Equal({"0.00", "0.000"}, styles.NumberingFormats.Elements(Of NumberingFormat)().Select(Function(f) f.FormatCode.Value))
+            Dim formatId = Function(reference As String) CType(styles.CellFormats.ElementAt(CInt(CellOf(doc, reference).StyleIndex.Value)), CellFormat).NumberFormatId.Value
+            Assert.Equal(164UI, formatId("B2"))
+            Assert.Equal(165UI, formatId("B3"))
+            Assert.Equal(164UI, formatId("B4"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RowsReadAndSetHeightClearAndCopyStyle()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        Assert.Equal(20.0, sheet1.GetRowObject(2).GetHeight())
+        Assert.Equal("", sheet1.GetRowObject(3).SetHeight(30))
+        Assert.Equal("", sheet1.GetRowObject(4).Clear())
+        Assert.Equal("", sheet1.GetRowObject(7).CopyRowStyleAndFormat(1, True, True))
+        Assert.Equal(Errors.FunctionErrors.ERR_001_NOT_FOUND, sheet1.GetRowObject(8).CopyRowStyleAndFormat(40, True, True))
+        Using doc = SaveAndReopen(excel, target)
+            Dim rows = Sheet(doc).Descendants(Of Row)().ToList()
+            Assert.Equal({1UI, 2UI, 3UI, 5UI, 7UI, 8UI}, rows.Select(Function(r) r.RowIndex.Value))
+            Assert.Equal(30.0, rows(2).Height.Value)
+            Assert.True(rows(2).CustomHeight.Value)
+            Assert.Equal({"A7", "B7"}, rows(4).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+            Assert.Equal(1UI, rows(4).Elements(Of Cell)().First().StyleIndex.Value)
+            Assert.Equal(CellValues.String, rows(4).Elements(Of Cell)().First().DataType.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertRowsShiftsRowsFormulasLinksChartCalcChainAndDimension()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Assert.Equal("", excel.GetWorkSheetObjectByIndex(0, "").InsertRows(3, 2))
+        Using doc = SaveAndReopen(excel, target)
+            Dim worksheet As Worksheet = Sheet(doc)
+            Assert.Equal({1UI, 2UI, 3UI, 4UI, 5UI, 6UI, 7UI}, worksheet.Descendants(Of Row)().Select(Function(r) r.RowIndex.Value))
+            Assert.Equal("South", CellOf(doc, "A5").CellValue.Text)
+            Assert.Equal("SUM(B2:B6)", CellOf(doc, "B7").CellFormula.Text)
+            Assert.Equal("A1:B7", worksheet.SheetDimension.Reference.Value)
+            Assert.Equal("A6", worksheet.Descendants(Of Hyperlink)().Single().Reference.Value)
+            Assert.Equal("B7", doc.WorkbookPart.CalculationChainPart.CalculationChain.Elements(Of CalculationCell)().Single().CellReference.Value)
+            Dim drawing = worksheet.WorksheetPart.DrawingsPart
+            Dim anchor = drawing.WorksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor)().Single()
+            Assert.Equal("1", anchor.FromMarker.RowId.Text)
+            Assert.Equal("12", anchor.ToMarker.RowId.Text)
+            Dim formulas = drawing.ChartParts.Single().ChartSpace.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Formula)().Select(Function(f) f.Text)
+            Assert.Equal({"Data!$A$2:$A$6", "Data!$B$2:$B$6"}, formulas)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChartsByIndexAndNameMoveResizeAndGrow()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        Dim err As String = ""
+        Dim chart As MyChart = sheet1.GetChartObjectByName("Sales Chart", err)
+        Assert.NotNull(chart)
+        Assert.Equal("", chart.AddRowsToChart(2))
+        Assert.Equal("", chart.MoveVerticallyByRows(3))
+        Assert.Equal("", sheet1.GetChartObjectByIndex(0, err).MoveHorizontallyByCols(1))
+        Assert.Equal("", sheet1.GetChartObjectByIndex(0, err).ChangeHorizontalSize(2))
+        Assert.Equal("", sheet1.GetChartObjectByIndex(0, err).ChangeVerticalSize(-1))
+        Assert.Null(sheet1.GetChartObjectByName("Nope", err))
+        Assert.NotEqual("", err)
+        err = ""
+        Assert.Null(excel.GetWorkSheetObjectByIndex(1, "").GetChartObjectByIndex(0, err))
+        Assert.Equal(" Drawing object NOT FOUND!", err)
+
+        Using doc = SaveAndReopen(excel, target)
+            Dim drawing = Sheet(doc).WorksheetPart.DrawingsPart
+            Dim anchor = drawing.WorksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor)().Single()
+            Assert.Equal({"4", "4", "11", "12"}, {anchor.FromMarker.ColumnId.Text, anchor.FromMarker.RowId.Text, anchor.ToMarker.ColumnId.Text, anchor.ToMarker.RowId.Text})
+            Dim chartSpace = drawing.ChartParts.Single().ChartSpace
+            Assert.Equal({"Data!$A$2:$A$6", "Data!$B$2:$B$6"}, chartSpace.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Formula)().Select(Function(f) f.Text))
+            Assert.Equal({5UI, 5UI}, chartSpace.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.PointCount)().Select(Function(p) p.Val.Value))
+        End Using
+    End Sub
+
+End Class

@@ -1,0 +1,126 @@
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Wordprocessing
+Imports Xunit
+
+Public Class HtmlTests
+    Inherits TestBase
+
+    <Fact>
+    Public Sub DocumentAsHtmlRendersHeaderNumberingTableAndLink()
+        Dim target As String = Nothing
+        Dim html As String = OpenWord(target).GetDocumentAsHTML()
+        Assert.StartsWith("<div id=""0A000001""  style=""position:relative;""><span >Header </span><span  id=""bs_10"" name=""HeadMark"">[</span>", html)
+        Assert.Contains("<span id=""numbering_1_"">1.</span> <span >First</span>", html)
+        Assert.Contains("<span id=""numbering_2_"">2.</span> <span >Second</span>", html)
+        Assert.Contains("<div id=""00000004"" num_counter = ""2.1."" style=""position:relative;""><span id=""numbering_2_1_"">2.1.</span> <span >Sub</span></div>", html)
+        Assert.Contains("<div id=""00000006""  style=""text-align:center;position:relative;""><a href=""http://example.com/"" >link</a></div>", html)
+        Assert.Contains("<table><tr><td style=""background-color:#FFFF00;vertical-align:center;border-top: 0.5pt solid #000000; border-bottom: 0.5pt solid #000000; border-left: 0.5pt solid black; border-right: 0.5pt solid #000000;"">", html)
+        Assert.Contains("<td style=""border-top: 1.5pt double #FF0000; border-bottom: 0.5pt solid #000000;", html)
+        Assert.Contains("<span >cell text</span></div></td></tr></table>", html)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentWithoutHeaderStillRendersItsBody()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim main As MainDocumentPart = word.environment.document.MainDocumentPart
+        main.DeletePart(main.HeaderParts.First())
+        Dim html As String = word.GetDocumentAsHTML()
+        Assert.DoesNotContain("HEAD", html)
+        Assert.StartsWith("<div id=""00000001""", html)
+        Assert.EndsWith("<span >No id</span></div>", html)
+    End Sub
+
+    <Fact>
+    Public Sub NumberingCountsOnAndRestartsDeeperLevels()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim numbering As New MyNumbering(word.environment.document, 1)
+        Assert.Equal("1.", numbering.GetNumberingPreffix(0))
+        Assert.Equal("1.1.", numbering.GetNumberingPreffix(1))
+        Assert.Equal("1.2.", numbering.GetNumberingPreffix(1))
+        Assert.Equal("2.", numbering.GetNumberingPreffix(0, False))
+        Assert.Equal("2.", numbering.GetNumberingPreffix(0))
+        Assert.Equal("2.1.", numbering.GetNumberingPreffix(1))
+        Assert.Equal("", numbering.GetNumberingPreffix(5))
+        Assert.Equal("", New MyNumbering(word.environment.document, 9).GetNumberingPreffix(0))
+
+        Assert.Equal("b", numbering.GetLevelConterInCurrentFormat("lowerLetter", 2))
+        Assert.Equal("B", numbering.GetLevelConterInCurrentFormat("upperLetter", 2))
+        Assert.Equal("*", numbering.GetLevelConterInCurrentFormat("lowerLetter", 27))
+        Assert.Equal("&bull;", numbering.GetLevelConterInCurrentFormat("bullet", 2))
+        Assert.Equal("", numbering.GetLevelConterInCurrentFormat("none", 2))
+        Assert.Equal("4", numbering.GetLevelConterInCurrentFormat("upperRoman", 4))
+    End Sub
+
+    <Fact>
+    Public Sub NumberingComesFromTheStyleUnlessTheParagraphHasItsOwn()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim style As Style = word.environment.document.MainDocumentPart.StyleDefinitionsPart.Styles.Elements(Of Style)().Single(Function(s) s.StyleId.Value = "Centered")
+        style.StyleParagraphProperties.Append(New NumberingProperties(New NumberingLevelReference() With {.Val = 1}, New NumberingId() With {.Val = 1}))
+
+        Dim styled As New MyParagraph(word.environment, "00000006")
+        Assert.True(styled.IsNumbering())
+        Assert.StartsWith("<div id=""00000006"" num_counter = ""1.1.""", styled.GetAsHTML(True))
+        Assert.False(New MyParagraph(word.environment, "00000001").IsNumbering())
+    End Sub
+
+    <Theory>
+    <InlineData("single", 4, "000000", "0.5pt solid #000000")>
+    <InlineData("double", 12, "auto", "1.5pt double black")>
+    <InlineData("dotted", 8, Nothing, "1pt dotted")>
+    <InlineData("dashed", Nothing, "FF0000", "dashed #FF0000")>
+    <InlineData("thick", 16, "00FF00", "2pt solid #00FF00")>
+    <InlineData("nil", 4, "000000", "none")>
+    <InlineData("none", 4, "000000", "none")>
+    Public Sub BorderElementsBecomeCssValues(val As String, size As Object, color As String, expected As String)
+        Dim border As New TopBorder() With {.Val = New DocumentFormat.OpenXml.EnumValue(Of BorderValues)() With {.InnerText = val}}
+        If size IsNot Nothing Then border.Size = CUInt(size)
+        If color IsNot Nothing Then border.Color = color
+        Dim style As New MyBorderStyle()
+        style.SetFromOpenXMLElement(border)
+        style.SetFromOpenXMLElement(New InsideHorizontalBorder() With {.Val = BorderValues.Single})
+        Assert.Equal("border-top: " & expected & ";", style.GetAsCSSText())
+    End Sub
+
+    <Fact>
+    Public Sub ChangeAsHtmlReplacesTheRunsFromTheHtml()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim paragraph As MyParagraph = word.GetParagraphsListObject().GetParagraphObject("00000001")
+        Assert.Equal("", paragraph.ChangeAsHTML("<div><span style=""font-weight:bold"">New</span><span> text</span><br></div>"))
+        Using doc = SaveAndReopen(word, target)
+            Dim runs As List(Of Run) = doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().First().Elements(Of Run)().ToList()
+            Assert.Equal({"New", " text", ""}, runs.Select(Function(r) r.InnerText))
+            Assert.NotNull(runs(0).RunProperties.Bold)
+            Assert.Null(runs(1).RunProperties.Bold)
+            Assert.Single(runs(2).Elements(Of Break)())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangeAsHtmlOfItsOwnHtmlKeepsTheBookmark()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim paragraph As MyParagraph = word.GetParagraphsListObject().GetParagraphObject("00000001")
+        Assert.Equal("", paragraph.ChangeAsHTML(paragraph.GetAsHTML()))
+        Assert.Equal("Hello ACME", paragraph.GetAsText())
+        Using doc = SaveAndReopen(word, target)
+            Dim first As Paragraph = doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().First()
+            Assert.Equal("Client", first.Elements(Of BookmarkStart)().Single().Name.Value)
+            Assert.Single(first.Elements(Of BookmarkEnd)())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangeAsHtmlRejectsSourceWithoutDivOrEmpty()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target)
+        Dim paragraph As MyParagraph = word.GetParagraphsListObject().GetParagraphObject("00000002")
+        Assert.Equal(Errors.FunctionErrors.ERR_005_HTML_PARSE_ERROR, paragraph.ChangeAsHTML("<span>no div</span>"))
+        Assert.Equal(Errors.FunctionErrors.ERR_003_EMPTY_PARAMETERS, paragraph.ChangeAsHTML(" "))
+        Assert.Equal("First", paragraph.GetAsText())
+    End Sub
+
+End Class
