@@ -17,6 +17,7 @@ Public Class HtmlTests
         Assert.Contains("<table><tr><td style=""background-color:#FFFF00;vertical-align:center;border-top: 0.5pt solid #000000; border-bottom: 0.5pt solid #000000; border-left: 0.5pt solid black; border-right: 0.5pt solid #000000;"">", html)
         Assert.Contains("<td style=""border-top: 1.5pt double #FF0000; border-bottom: 0.5pt solid #000000;", html)
         Assert.Contains("<span >cell text</span></div></td></tr></table>", html)
+        Assert.Contains("<span  id=""be_7"" name=""Html"">]</span><img style=""position:relative;"" src=""data:image/png;base64,iVBORw0KGgo", html)
     End Sub
 
     <Fact>
