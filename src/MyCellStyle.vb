@@ -92,7 +92,7 @@ Public Class MyCellStyle
                         ' Ids 0 to 163 are built-in number formats with no entry in
                         ' NumberingFormats, so only custom ids (164 and up) are copied.
                         If cellStyle.NumberFormatId.Value > 163 Then
-                            cellStyle.NumberFormatId = Me.CreateNewNumberFormat(Me.stylesheet.NumberingFormats.ElementAt(cellStyle.NumberFormatId.Value))
+                            cellStyle.NumberFormatId = Me.CreateNewNumberFormat(Me.stylesheet.NumberingFormats.Elements(Of NumberingFormat)().First(Function(nf) nf.NumberFormatId.Value = cellStyle.NumberFormatId.Value))
                         End If
                     End If
 
@@ -123,14 +123,16 @@ Public Class MyCellStyle
                     Log("StyleIndex single")
                 End If
             Else
-                ' All ids 0 point at the first entry of each list. NumberFormatId 0 is the
-                ' built-in General format, and FormatId 0 is the first cell style record.
+                ' The new format takes copies of the first fill, font and border, which the cells
+                ' without a style use, so changing them leaves those cells as they are.
+                ' NumberFormatId 0 is the built-in General format, and FormatId 0 is the first
+                ' cell style record.
                 cellStyle = New CellFormat()
                 cellStyle.NumberFormatId = 0
-                cellStyle.FillId = 0
-                cellStyle.FontId = 0
+                cellStyle.FillId = CUInt(Me.CreateNewFill(Me.stylesheet.Fills.ElementAt(0)))
+                cellStyle.FontId = CUInt(Me.CreateNewFont(Me.stylesheet.Fonts.ElementAt(0)))
                 cellStyle.FormatId = 0
-                cellStyle.BorderId = 0
+                cellStyle.BorderId = CUInt(Me.CreateNewBorder(Me.stylesheet.Borders.ElementAt(0)))
 
                 Log("create new CellFormat: ok")
                 ' If stylesheet.CellFormats is empty, create cellformats node and append 0-element
@@ -196,7 +198,7 @@ Public Class MyCellStyle
                 If Not IsNothing(curCellFormat.NumberFormatId) Then
                     If curCellFormat.NumberFormatId.Value > 163 Then
 
-                        curCellFormat.NumberFormatId = Me.CreateNewNumberFormat(Me.stylesheet.NumberingFormats.ElementAt(curCellFormat.NumberFormatId.Value))
+                        curCellFormat.NumberFormatId = Me.CreateNewNumberFormat(Me.stylesheet.NumberingFormats.Elements(Of NumberingFormat)().First(Function(nf) nf.NumberFormatId.Value = curCellFormat.NumberFormatId.Value))
                     End If
                 End If
 
@@ -259,10 +261,10 @@ Public Class MyCellStyle
 
 
     ''' <param name="parCurrentNumberFormat">Числовой формат, в случае присутствия такового - функция его клонирует?</param>
-    ''' <returns>функция возвращает значение индекса нового числового формата</returns>
+    ''' <returns>функция возвращает идентификатор нового числового формата</returns>
     Public Function CreateNewNumberFormat(ByRef parCurrentNumberFormat As NumberingFormat) As Integer
-        ' Returns the old Count of NumberingFormats, which is the position of the appended
-        ' element, and raises Count by one. Returns 0 if an exception was caught.
+        ' Returns the id of the appended copy, the next free one, and raises Count by one.
+        ' Returns 0 if an exception was caught.
         Dim newNumberFormatIndex As Integer = 0
         Try
             Log("create new number format")
@@ -273,7 +275,8 @@ Public Class MyCellStyle
                 Log("clone")
                 Me.stylesheet.NumberingFormats.Append(parCurrentNumberFormat.CloneNode(True))
             End If
-            newNumberFormatIndex = Me.stylesheet.NumberingFormats.Count.Value
+            newNumberFormatIndex = Me.stylesheet.NumberingFormats.Elements(Of NumberingFormat)().Max(Function(nf) nf.NumberFormatId.Value) + 1
+            Me.stylesheet.NumberingFormats.Elements(Of NumberingFormat)().Last().NumberFormatId = CUInt(newNumberFormatIndex)
             Me.stylesheet.NumberingFormats.Count.Value += CUInt(1)
 
             Log("CreateNewNumberFormat:" + newNumberFormatIndex.ToString)

@@ -82,7 +82,7 @@ Public Class ExcelTests
             Dim link As Hyperlink = Sheet(doc).Descendants(Of Hyperlink)().Single(Function(h) h.Reference.Value = "C6")
             Assert.Equal("http://example.org/", Sheet(doc).WorksheetPart.HyperlinkRelationships.Single(Function(r) r.Id = link.Id.Value).Uri.ToString())
             ' New cells go into their row in column order.
-            Assert.Equal({"A2", "B2", "C2", "D2"}, Sheet(doc).Descendants(Of Row)().Single(Function(r) r.RowIndex.Value = 2UI).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+            Assert.Equal({"A2", "B2", "C2", "D2", "E2"}, Sheet(doc).Descendants(Of Row)().Single(Function(r) r.RowIndex.Value = 2UI).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
         End Using
     End Sub
 
@@ -118,8 +118,8 @@ Public Class ExcelTests
         Assert.Equal("", style.SetHorizontalAlignment("center"))
         Assert.Equal("", style.SetVerticalAlignment("top"))
         Assert.Equal("", style.SetBorder("000000"))
-        Dim plain As MyCellStyle = sheet1.GetCellObjectByRef("A2").GetStyleObject()
-        Assert.Equal("", plain.SetFontBold())
+        Assert.Equal("", sheet1.GetCellObjectByRef("A2").GetStyleObject().SetFontBold())
+        Assert.Equal("", sheet1.GetCellObjectByRef("E2").GetStyleObject().SetFontBold())
 
         Using doc = SaveAndReopen(excel, target)
             Dim styles As Stylesheet = doc.WorkbookPart.WorkbookStylesPart.Stylesheet
@@ -140,9 +140,16 @@ Public Class ExcelTests
             Assert.Equal(HorizontalAlignmentValues.Center, formatOf("A1").Alignment.Horizontal.Value)
             Assert.Equal(VerticalAlignmentValues.Top, formatOf("A1").Alignment.Vertical.Value)
             Assert.Equal("FF000000", styles.Borders.ElementAt(CInt(formatOf("A1").BorderId.Value)).Descendants(Of Color)().First().Rgb.Value)
-            ' A cell without a style gets its own.
+            ' A cell without a style gets its own; the cells without one keep the first font.
             Assert.NotNull(fontOf("A2").Bold)
-            Assert.Null(CellOf(doc, "B2").StyleIndex)
+            Assert.Null(styles.Fonts.Elements(Of Font)().First().Bold)
+            ' A shared style with its own number format keeps it, and so does the copy.
+            Assert.NotNull(fontOf("E2").Bold)
+            Assert.Null(fontOf("E3").Bold)
+            Dim codeOf = Function(reference As String) styles.NumberingFormats.Elements(Of NumberingFormat)().Single(Function(f) f.NumberFormatId.Value = formatOf(reference).NumberFormatId.Value).FormatCode.Value
+            Assert.Equal("0.0%", codeOf("E2"))
+            Assert.Equal("0.0%", codeOf("E3"))
+            Assert.NotEqual(formatOf("E2").NumberFormatId.Value, formatOf("E3").NumberFormatId.Value)
         End Using
     End Sub
 
@@ -156,11 +163,11 @@ Public Class ExcelTests
         Assert.Equal("", sheet1.GetCellObjectByRef("B4").GetStyleObject().SetNumberFormat("0.00"))
         Using doc = SaveAndReopen(excel, target)
             Dim styles As Stylesheet = doc.WorkbookPart.WorkbookStylesPart.Stylesheet
-            Assert.Equal({"0.00", "0.000"}, styles.NumberingFormats.Elements(Of NumberingFormat)().Select(Function(f) f.FormatCode.Value))
+            Assert.Equal({"0.0%", "0.00", "0.000"}, styles.NumberingFormats.Elements(Of NumberingFormat)().Select(Function(f) f.FormatCode.Value))
             Dim formatId = Function(reference As String) CType(styles.CellFormats.ElementAt(CInt(CellOf(doc, reference).StyleIndex.Value)), CellFormat).NumberFormatId.Value
-            Assert.Equal(164UI, formatId("B2"))
-            Assert.Equal(165UI, formatId("B3"))
-            Assert.Equal(164UI, formatId("B4"))
+            Assert.Equal(165UI, formatId("B2"))
+            Assert.Equal(166UI, formatId("B3"))
+            Assert.Equal(165UI, formatId("B4"))
         End Using
     End Sub
 
