@@ -64,39 +64,28 @@ Public Class MyChart
     Public Sub New(ByRef parDocument As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument,
                    parWorkSheet As DocumentFormat.OpenXml.Spreadsheet.Worksheet,
                    parChartName As String)
-        ProcessingExcel.Log("MyChart.New BEGIN, parChartName:" & parChartName)
-        Try
-
-            documentExcel = parDocument
-            worksheet = parWorkSheet
-
-            If worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Drawing).Count = 0 Then
-                errorDescription = " Drawing object NOT FOUND!"
-                ProcessingExcel.Log("MyChart.New: " & errorDescription)
-                Exit Sub
-            End If
-
-            Dim worksheetDrawingPart As DocumentFormat.OpenXml.Packaging.DrawingsPart
-            worksheetDrawingPart = worksheet.WorksheetPart.GetPartsOfType(Of DocumentFormat.OpenXml.Packaging.DrawingsPart).First
-            worksheetDrawing = worksheetDrawingPart.WorksheetDrawing
-            ProcessingExcel.Log("worksheetDrawing: ok")
-
-            ' The chart is the one whose graphic frame bears the name.
-            Dim tmpFrame As GraphicFrame = worksheetDrawing.Descendants(Of GraphicFrame).Where(Function(gf) gf.NonVisualGraphicFrameProperties.NonVisualDrawingProperties.Name = parChartName).FirstOrDefault
-            If IsNothing(tmpFrame) OrElse tmpFrame.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.ChartReference).Count = 0 Then
-                errorDescription = " Chart [" & parChartName & "] NOT FOUND!"
-                ProcessingExcel.Log("MyChart.New: " & errorDescription)
-                Exit Sub
-            End If
-
-            Dim tmpChartPart As DocumentFormat.OpenXml.Packaging.ChartPart = worksheetDrawingPart.GetPartById(tmpFrame.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.ChartReference).First.Id)
-            chart = tmpChartPart.ChartSpace.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Chart).First
-            ProcessingExcel.Log("chart: ok")
-
-        Catch ex As Exception
-            ProcessingExcel.Log("MyChart.New exception: " & ex.Message)
-        End Try
+        ' The chart is the one whose graphic frame bears the name; an unknown name gives -1.
+        Me.New(parDocument, parWorkSheet, GetChartIndexByName(parWorkSheet, parChartName))
+        If IsNothing(chart) And errorDescription = "" Then
+            errorDescription = " Chart [" & parChartName & "] NOT FOUND!"
+            ProcessingExcel.Log("MyChart.New: " & errorDescription)
+        End If
     End Sub
+
+    Private Shared Function GetChartIndexByName(parWorkSheet As DocumentFormat.OpenXml.Spreadsheet.Worksheet, parChartName As String) As Integer
+        Dim result As Integer = -1
+        Try
+            Dim worksheetDrawingPart As DocumentFormat.OpenXml.Packaging.DrawingsPart = parWorkSheet.WorksheetPart.GetPartsOfType(Of DocumentFormat.OpenXml.Packaging.DrawingsPart).First
+            Dim tmpFrame As GraphicFrame = worksheetDrawingPart.WorksheetDrawing.Descendants(Of GraphicFrame).Where(Function(gf) gf.NonVisualGraphicFrameProperties.NonVisualDrawingProperties.Name = parChartName).FirstOrDefault
+            If Not IsNothing(tmpFrame) Then
+                Dim tmpChartPart = worksheetDrawingPart.GetPartById(tmpFrame.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.ChartReference).First.Id)
+                result = worksheetDrawingPart.ChartParts.ToList().IndexOf(tmpChartPart)
+            End If
+        Catch ex As Exception
+            ProcessingExcel.Log("MyChart.GetChartIndexByName exception: " & ex.Message)
+        End Try
+        Return result
+    End Function
 
     ''' <summary>
     ''' This is the only way to tell whether the constructor found a chart, because the constructor
