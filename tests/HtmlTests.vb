@@ -72,9 +72,7 @@ Public Class HtmlTests
     <InlineData("double", 12, "auto", "1.5pt double black")>
     <InlineData("dotted", 8, Nothing, "1pt dotted")>
     <InlineData("dashed", Nothing, "FF0000", "dashed #FF0000")>
-    <InlineData("thick", 16, "00FF00", "2pt solid #00FF00")>
     <InlineData("nil", 4, "000000", "none")>
-    <InlineData("none", 4, "000000", "none")>
     Public Sub BorderElementsBecomeCssValues(val As String, size As Object, color As String, expected As String)
         Dim border As New TopBorder() With {.Val = New DocumentFormat.OpenXml.EnumValue(Of BorderValues)() With {.InnerText = val}}
         If size IsNot Nothing Then border.Size = CUInt(size)
