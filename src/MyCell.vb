@@ -562,8 +562,8 @@ Public Class MyCell
     End Function
 
     ''' <summary>
-    ''' Bubble sort by the first column, carrying the second along. Passes repeat until one
-    ''' makes no swap.
+    ''' Bubble sort by the first column, compared as numbers, carrying the second along. Passes
+    ''' repeat until one makes no swap.
     ''' </summary>
     Private Shared Sub CoolSort(ByRef SourceArr As Object)
         'Sorts a two-dimensional array by its first column
@@ -577,7 +577,7 @@ Public Class MyCell
                 NeedSort = True
                 For i = LBound(SourceArr, 1) To UBound(SourceArr, 1) - 1
                     ProcessingExcel.Log("i:" & SourceArr(i, 0).ToString() & ", i+1:" & SourceArr(i + 1, 0).ToString())
-                    If SourceArr(i, 0) > SourceArr(i + 1, 0) Then
+                    If CInt(SourceArr(i, 0)) > CInt(SourceArr(i + 1, 0)) Then
                         ProcessingExcel.Log("*change ")
                         dummy(0) = SourceArr(i, 0)
                         dummy(1) = SourceArr(i, 1)

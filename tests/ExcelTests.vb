@@ -215,6 +215,12 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub FormulaReferencesMoveFromTheInsertRowWithoutMovingTwice()
+        Assert.Equal("A11+A13*C1", MyCell.CellFormulaIncrementRow("A9+A11*C1", 2, 2))
+        Assert.Equal("SUM($B$2:B7)", MyCell.CellFormulaIncrementRow("SUM($B$2:B5)", 3, 2))
+    End Sub
+
+    <Fact>
     Public Sub ChartsByIndexAndNameMoveResizeAndGrow()
         Dim target As String = Nothing
         Dim excel As ProcessingExcel = OpenExcel(target)
