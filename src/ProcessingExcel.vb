@@ -183,14 +183,12 @@ Public Class ProcessingExcel
                 Log("SaveDocumentToResponse (CalculationProperties) exception: " + ex.Message)
             End Try
 
-            ' Closing writes all parts into ioStream; reading the bytes before this gives an
-            ' incomplete package. The document cannot be used after this call.
-            documentExcel.Close() 'altfel explodeaza fara close
+            ' Saving writes all parts into ioStream; reading the bytes before this gives an
+            ' incomplete package. The document stays open until CloseDocument.
+            documentExcel.Save()
             'se scrie din memory stream in reponse ioStream.ToArray()
             response.BinaryWrite(ioStream.ToArray())
             Log("write to response object:ok")
-
-            ioStream.Close()
 
             Dim isSaveToStream As Boolean = False 'test - salvez start din memory stream dar scriu in response.BinaryWrite(stream.ToArray()) din alt memory stream
             '--------

@@ -121,12 +121,10 @@ GET_OUT:
     Public Function SaveDocumentToResponse(ByRef parResponse As Object) As String
         Dim retVal As String = ""
         Try
-            environment.document.MainDocumentPart.RootElement.Save()
+            ' The whole package (headers, settings, font table) is written into the stream.
+            environment.document.Save()
             ' This needs a document opened in stream mode, because ioStream is only created there.
-            ' The stream is closed afterwards, so the document cannot be written to a response a
-            ' second time.
             parResponse.BinaryWrite(ioStream.ToArray())
-            ioStream.Close()
             Log("Save document to response result: OK")
         Catch ex As Exception
             retVal = Errors.FunctionErrors.ERR_000_EXCEPTION

@@ -34,6 +34,7 @@ Public Class ExcelTests
         excel.GetWorkSheetObjectByName("Data", "").GetCellObjectByRef("C1").InsertText("Streamed")
         Dim response As New FakeResponse()
         Assert.Equal("", excel.SaveDocumentToResponse(response))
+        Assert.Equal("", excel.CloseDocument())
         Using doc = SpreadsheetDocument.Open(New MemoryStream(response.written), False)
             Assert.Equal("Streamed", CellOf(doc, "C1").CellValue.Text)
         End Using

@@ -28,11 +28,17 @@ Public Class WordTests
         Dim target As String = NewPath("docx")
         Assert.Equal("", word.OpenDocument(Fixture("template.docx"), target, True))
         word.GetBookmarksListObject().InsertBookmarkText("Streamed", "Html")
+        word.GetBookmarksListObject().InsertBookmarkText("InHeader", "HeadMark")
+        word.AddDocumentProtection()
+        word.AddBarCode("Doc 42", "*42*", "BarFont", 12)
         Dim response As New FakeResponse()
         Assert.Equal("", word.SaveDocumentToResponse(response))
+        Assert.Equal("", word.CloseDocument())
 
         Using doc = WordprocessingDocument.Open(New MemoryStream(response.written), False)
             Assert.Contains("Streamed", doc.MainDocumentPart.Document.Body.InnerText)
+            Assert.StartsWith("Doc 42*42*Header InHeader", doc.MainDocumentPart.HeaderParts.Single().Header.InnerText)
+            Assert.Single(doc.MainDocumentPart.DocumentSettingsPart.Settings.Elements(Of DocumentProtection)())
         End Using
         Using doc = WordprocessingDocument.Open(target, False)
             Assert.DoesNotContain("Streamed", doc.MainDocumentPart.Document.Body.InnerText)
