@@ -454,9 +454,9 @@ EXITTRY:
 
             If Not currentMyBook Is Nothing Then
 
-                ' The chunk goes straight after the BookmarkStart, ahead of any content
-                ' already inside the bookmark.
-                currentMyBook.Parent.InsertAfter(New Run(New DocumentFormat.OpenXml.OpenXmlElement() {altChunk}), currentMyBook)
+                ' The chunk is block-level content, so it goes straight after the paragraph
+                ' that holds the BookmarkStart.
+                currentMyBook.Ancestors(Of Paragraph)().First().InsertAfterSelf(altChunk)
 
                 AddBookmarkToInsertList(parName)
             End If

@@ -61,19 +61,23 @@ Public Class BookmarkTests
     End Sub
 
     <Fact>
-    Public Sub InsertHtmlAddsAnAltChunkAtTheBookmark()
+    Public Sub InsertHtmlAddsAnAltChunkAfterTheBookmarksParagraph()
         Dim target As String = Nothing
         Dim word As ProcessingWord = OpenWord(target)
-        Assert.Equal("", word.GetBookmarksListObject().InsertBookmarkHtml("<p><b>Bold</b> news</p>", "Html"))
+        Dim list As MyBookmarksList = word.GetBookmarksListObject()
+        Assert.Equal("", list.InsertBookmarkHtml("<p><b>Bold</b> news</p>", "Html"))
+        Assert.Equal("", list.InsertBookmarkHtml("<p>In a cell</p>", "Row"))
+        Assert.Equal("Html,Row", list.GetListInsertedBookmark())
         Using doc = SaveAndReopen(word, target)
-            ' The chunk goes into a run right after the bookmark start.
-            Dim start As BookmarkStart = doc.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().Single(Function(b) b.Name.Value = "Html")
-            Dim chunk = start.NextSibling(Of Run)().FirstChild
-            Assert.Equal("altChunk", chunk.LocalName)
-            Dim part As AlternativeFormatImportPart = doc.MainDocumentPart.GetPartById(chunk.GetAttribute("id", "http://schemas.openxmlformats.org/officeDocument/2006/relationships").Value)
-            Using reader As New IO.StreamReader(part.GetStream())
-                Assert.Contains("<b>Bold</b> news", reader.ReadToEnd())
-            End Using
+            Assert.Empty(New DocumentFormat.OpenXml.Validation.OpenXmlValidator(DocumentFormat.OpenXml.FileFormatVersions.Office2010).Validate(doc))
+            For Each expected In {New With {.Name = "Html", .Html = "<b>Bold</b> news"}, New With {.Name = "Row", .Html = "In a cell"}}
+                Dim start As BookmarkStart = doc.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().Single(Function(b) b.Name.Value = expected.Name)
+                Dim chunk As AltChunk = Assert.IsType(Of AltChunk)(start.Parent.NextSibling())
+                Dim part As AlternativeFormatImportPart = doc.MainDocumentPart.GetPartById(chunk.Id.Value)
+                Using reader As New IO.StreamReader(part.GetStream())
+                    Assert.Contains(expected.Html, reader.ReadToEnd())
+                End Using
+            Next
         End Using
     End Sub
 
