@@ -93,13 +93,15 @@ Public Class ComplexFieldRangeHelper
             If currentWordElement Is beginElement Then
                 reachedBeginField = True
             Else
-                ' A first child moves to its parent's previous sibling. The next step examines
-                ' that element as a whole and does not descend into its children.
+                ' Reverse document order: the previous sibling's last descendant, or, at a first
+                ' child, the parent.
                 Dim previousElement = currentWordElement.PreviousSibling
                 If previousElement Is Nothing Then
-                    previousElement = currentWordElement.Parent.PreviousSibling
-                    'children are flat in body, but not everywhere.
+                    previousElement = currentWordElement.Parent
                 End If
+                While previousElement IsNot currentWordElement.Parent AndAlso previousElement.HasChildren
+                    previousElement = previousElement.LastChild
+                End While
                 currentWordElement = previousElement
             End If
         End While

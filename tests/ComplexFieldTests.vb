@@ -7,30 +7,34 @@ Imports Xunit
 Public Class ComplexFieldTests
 
     ''' <summary>
-    ''' A document whose first paragraph holds one bold run with the field's parts as siblings:
-    ''' begin, the given content, end.
+    ''' A document whose first paragraph holds the field as Word writes it, each part in a bold run
+    ''' of its own: begin, the field code, separate, the given content, end; then a run of text.
     ''' </summary>
-    Private Shared Function CreateDocument(begin As FieldChar, [end] As FieldChar, ParamArray content As OpenXmlElement()) As WordprocessingDocument
+    Private Shared Function CreateDocument(code As String, begin As FieldChar, ParamArray content As OpenXmlElement()) As WordprocessingDocument
         Dim doc As WordprocessingDocument = WordprocessingDocument.Create(New MemoryStream(), DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
-        Dim run As New Run(New RunProperties(New Bold()), begin)
-        run.Append(content)
-        run.Append([end])
-        doc.AddMainDocumentPart().Document = New Document(New Body(New Paragraph(New ParagraphProperties(), run, New Run(New Text("after")))))
+        Dim paragraph As New Paragraph(New ParagraphProperties(), BoldRun(begin), BoldRun(New FieldCode(code)), BoldRun(New FieldChar() With {.FieldCharType = FieldCharValues.Separate}))
+        paragraph.Append(content)
+        paragraph.Append(BoldRun(New FieldChar() With {.FieldCharType = FieldCharValues.End}), BoldRun(New Text("after")))
+        doc.AddMainDocumentPart().Document = New Document(New Body(paragraph))
         Return doc
+    End Function
+
+    Private Shared Function BoldRun(ParamArray children As OpenXmlElement()) As Run
+        Dim run As New Run(New RunProperties(New Bold()))
+        run.Append(children)
+        Return run
     End Function
 
     Private Shared Function LegacyCheckBox() As FieldChar
         Return New FieldChar(New FormFieldData(New CheckBox(New DefaultCheckBoxFormFieldState()))) With {.FieldCharType = FieldCharValues.Begin}
     End Function
 
-    Private Shared Function FieldEnd() As FieldChar
-        Return New FieldChar() With {.FieldCharType = FieldCharValues.End}
-    End Function
-
     <Fact>
     Public Sub RangeWithCheckBoxContentControlAndPicture()
         Dim begin As FieldChar = LegacyCheckBox()
-        Using doc = CreateDocument(begin, FieldEnd(), New SdtRun(New SdtProperties(New Tag() With {.Val = "tag"})), New Picture())
+        Dim picture As New Drawing(New DocumentFormat.OpenXml.Drawing.Wordprocessing.Inline(New DocumentFormat.OpenXml.Drawing.Graphic(New DocumentFormat.OpenXml.Drawing.GraphicData(
+            New DocumentFormat.OpenXml.Drawing.Pictures.Picture(New DocumentFormat.OpenXml.Drawing.Pictures.BlipFill(New DocumentFormat.OpenXml.Drawing.Blip() With {.Embed = "rId1"}))))))
+        Using doc = CreateDocument(" FORMCHECKBOX ", begin, New SdtRun(New SdtProperties(New Tag() With {.Val = "tag"}), New SdtContentRun(BoldRun(New Text("control")))), BoldRun(picture))
             Dim range As New ComplexFieldRangeHelper(begin, LastFieldChar(doc), New OOXMLExaminer(doc))
             Assert.True(range.ContainsCheckBoxesOrOleControls)
             Assert.True(range.HasSingleCheckBoxAttachedToControl)
@@ -51,7 +55,7 @@ Public Class ComplexFieldTests
     <Fact>
     Public Sub RangeWithoutCheckBoxes()
         Dim begin As New FieldChar() With {.FieldCharType = FieldCharValues.Begin}
-        Using doc = CreateDocument(begin, FieldEnd(), New FieldCode(" PAGE "))
+        Using doc = CreateDocument(" PAGE ", begin, BoldRun(New Text("1")))
             Dim range As New ComplexFieldRangeHelper(begin, LastFieldChar(doc), New OOXMLExaminer(doc))
             Assert.False(range.ContainsCheckBoxesOrOleControls)
             Assert.False(range.HasSingleCheckBoxAttachedToControl)
@@ -65,7 +69,7 @@ Public Class ComplexFieldTests
     Public Sub OleControlInTheRangeCountsAsTheCheckBoxOfItsRun()
         Dim begin As New FieldChar() With {.FieldCharType = FieldCharValues.Begin}
         Dim control As New OpenXmlUnknownElement("w", "ocx", "http://example.com/ocx")
-        Using doc = CreateDocument(begin, FieldEnd(), control, New OpenXmlUnknownElement("w", "ocxData", "http://example.com/ocx"))
+        Using doc = CreateDocument(" CONTROL ", begin, BoldRun(control, New OpenXmlUnknownElement("w", "ocxData", "http://example.com/ocx")))
             Dim range As New ComplexFieldRangeHelper(begin, LastFieldChar(doc), New OOXMLExaminer(doc))
             Assert.True(range.ContainsCheckBoxesOrOleControls)
             Assert.Equal(1, range.CheckBoxList.Count)
