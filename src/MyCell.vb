@@ -76,14 +76,15 @@ Public Class MyCell
                 Dim iRowIndex As Integer = MyCell.GetRowIndex(parCellReference)
                 Dim sheetData As DocumentFormat.OpenXml.Spreadsheet.SheetData = worksheet.GetFirstChild(Of DocumentFormat.OpenXml.Spreadsheet.SheetData)()
                 Dim row As DocumentFormat.OpenXml.Spreadsheet.Row
-                ' A missing row is created with the requested index and appended to sheetData.
+                ' A missing row is created with the requested index and inserted before the first
+                ' row with a higher index, or appended when there is none.
                 If sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(r) r.RowIndex.Value = iRowIndex).Count <> 0 Then
                     row = sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(r) r.RowIndex.Value = iRowIndex).First
                 Else
                     ProcessingExcel.Log("new row!")
                     row = New DocumentFormat.OpenXml.Spreadsheet.Row()
                     row.RowIndex = iRowIndex
-                    sheetData.Append(row)
+                    sheetData.InsertBefore(row, sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).FirstOrDefault(Function(r) r.RowIndex.Value > iRowIndex))
                 End If
 
                 If row.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell).Where(Function(c) c.CellReference.Value = iColumnName & iRowIndex).Count > 0 Then
@@ -91,11 +92,11 @@ Public Class MyCell
                 Else
                     Dim tmpSibling As DocumentFormat.OpenXml.Spreadsheet.Cell = Nothing
                     For Each tmpCell As DocumentFormat.OpenXml.Spreadsheet.Cell In row.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell)
-                        ' Picks the first cell whose reference compares greater as text,
-                        ' ignoring case, and the new cell goes before it. With no such cell,
-                        ' tmpSibling stays Nothing and InsertBefore appends at the end of the
-                        ' row.
-                        If String.Compare(tmpCell.CellReference.Value, parCellReference, True) > 0 Then
+                        ' Picks the first cell whose column comes later (column names padded
+                        ' to three letters, ignoring case), and the new cell goes before it.
+                        ' With no such cell, tmpSibling stays Nothing and InsertBefore appends
+                        ' at the end of the row.
+                        If String.Compare(MyCell.GetColumnName(tmpCell.CellReference.Value).PadLeft(3), iColumnName.PadLeft(3), StringComparison.OrdinalIgnoreCase) > 0 Then
                             tmpSibling = tmpCell
                             Exit For
                         End If
@@ -317,9 +318,9 @@ Public Class MyCell
         ProcessingExcel.Log("method MyCell.InsertNumber: " & parValue.ToString() & ", parCount: " & parCount.ToString() & ", isSeparate: " & isSeparate.ToString() & ", parSymbol:" & parSymbol)
         Try
             ' Double.ToString follows the current culture, which may use a comma as decimal
-            ' separator, while the XML needs a dot: 1234,5 becomes 1234.5. DataType is not set
-            ' here, so it keeps whatever the cell had.
+            ' separator, while the XML needs a dot: 1234,5 becomes 1234.5.
             cell.CellValue = New DocumentFormat.OpenXml.Spreadsheet.CellValue(Replace(parValue.ToString(), ",", "."))
+            cell.DataType = New DocumentFormat.OpenXml.EnumValue(Of DocumentFormat.OpenXml.Spreadsheet.CellValues)(DocumentFormat.OpenXml.Spreadsheet.CellValues.Number)
             ProcessingExcel.Log("cell value INSERT!")
 
         Catch ex As Exception

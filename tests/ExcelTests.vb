@@ -88,6 +88,32 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub NewRowsAndCellsKeepTheirOrderAndNumbersTakeTheNumberType()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        sheet1.GetCellObjectByRef("A10").InsertText("Footer")
+        sheet1.GetCellObjectByRef("D7").InsertText("Late")
+        sheet1.GetCellObjectByRef("AA2").InsertText("Far")
+        sheet1.GetCellObjectByRef("C2").InsertText("Near")
+        Assert.Equal("", sheet1.GetRowObject(8).CopyRowStyleAndFormat(2, True, True))
+        Assert.Equal("", sheet1.GetCellObjectByRef("A3").InsertNumber(7.5))
+        Dim sharedStringCell As MyCell = sheet1.GetCellObjectByRef("A4")
+        sharedStringCell.cell.DataType = CellValues.SharedString
+        Assert.Equal("", sharedStringCell.InsertNumber(7.5))
+        Using doc = SaveAndReopen(excel, target)
+            Dim rows = Sheet(doc).Descendants(Of Row)().ToList()
+            Assert.Equal({1UI, 2UI, 3UI, 4UI, 5UI, 7UI, 8UI, 10UI}, rows.Select(Function(r) r.RowIndex.Value))
+            Assert.Equal({"A2", "B2", "C2", "E2", "AA2"}, rows(1).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+            Assert.Equal({"A8", "B8", "C8", "E8", "AA8"}, rows(6).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+            For Each reference In {"A3", "A4"}
+                Assert.Equal("7.5", CellOf(doc, reference).CellValue.Text)
+                Assert.Equal(CellValues.Number, CellOf(doc, reference).DataType.Value)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CopiesStyleFormatAndFormulaFromAnotherCell()
         Dim target As String = Nothing
         Dim excel As ProcessingExcel = OpenExcel(target)
