@@ -149,8 +149,9 @@ Public Class MyCell
             If IsNothing(sourceCell) = False Then
                 If IsNothing(sourceCell.StyleIndex) = False Then
                     ' StyleIndex points into the workbook stylesheet, so font, border and
-                    ' number format come along with it.
-                    Me.cell.StyleIndex = sourceCell.StyleIndex
+                    ' number format come along with it. The number is copied, not the value
+                    ' object, so restyling this cell later leaves the source alone.
+                    Me.cell.StyleIndex = sourceCell.StyleIndex.Value
                 End If
             Else
                 ProcessingExcel.Log("method MyCell.CopyStyle error: source cell [" & parSourceCellName & "] not found in current worksheet!")

@@ -121,6 +121,18 @@ Public Class MyCellStyle
                     Log("deep clone CellFormat: ok")
                 Else
                     Log("StyleIndex single")
+                    ' Font, fill and border that another format also uses are copied, as above,
+                    ' so the edits below reach only this cell.
+                    Dim otherFormats = Me.stylesheet.Descendants(Of CellFormat)().Where(Function(cf) cf IsNot cellStyle)
+                    If Not IsNothing(cellStyle.FontId) AndAlso otherFormats.Any(Function(cf) Not IsNothing(cf.FontId) AndAlso cf.FontId.Value = cellStyle.FontId.Value) Then
+                        cellStyle.FontId.Value = Me.CreateNewFont(Me.stylesheet.Fonts.ElementAt(cellStyle.FontId.Value))
+                    End If
+                    If Not IsNothing(cellStyle.FillId) AndAlso otherFormats.Any(Function(cf) Not IsNothing(cf.FillId) AndAlso cf.FillId.Value = cellStyle.FillId.Value) Then
+                        cellStyle.FillId.Value = Me.CreateNewFill(Me.stylesheet.Fills.ElementAt(cellStyle.FillId.Value))
+                    End If
+                    If Not IsNothing(cellStyle.BorderId) AndAlso otherFormats.Any(Function(cf) Not IsNothing(cf.BorderId) AndAlso cf.BorderId.Value = cellStyle.BorderId.Value) Then
+                        cellStyle.BorderId.Value = Me.CreateNewBorder(Me.stylesheet.Borders.ElementAt(cellStyle.BorderId.Value))
+                    End If
                 End If
             Else
                 ' The new format takes copies of the first fill, font and border, which the cells
@@ -194,6 +206,8 @@ Public Class MyCellStyle
 
                 Me.stylesheet.CellFormats.Append(curCellFormat.CloneNode(True))
                 Me.stylesheet.CellFormats.Count.Value += CUInt(1)
+                ' The copies below go to the clone, so the original keeps its entries.
+                curCellFormat = Me.stylesheet.CellFormats.ElementAt(Me.cell.StyleIndex.Value)
 
                 If Not IsNothing(curCellFormat.NumberFormatId) Then
                     If curCellFormat.NumberFormatId.Value > 163 Then
@@ -921,13 +935,13 @@ Public Class MyCellStyle
             Dim diagonalBorder As New DiagonalBorder()
 
 
-            ' Sides are appended in the order left, right, top, bottom, diagonal, which is the
-            ' order the spreadsheet schema requires inside a border.
-            parBorder.Append(leftBorder)
-            parBorder.Append(rightBorder)
-            parBorder.Append(topBorder)
-            parBorder.Append(bottomBorder)
-            parBorder.Append(diagonalBorder)
+            ' The sides replace those the border already has; the setters keep the order the
+            ' spreadsheet schema requires: left, right, top, bottom, diagonal.
+            parBorder.LeftBorder = leftBorder
+            parBorder.RightBorder = rightBorder
+            parBorder.TopBorder = topBorder
+            parBorder.BottomBorder = bottomBorder
+            parBorder.DiagonalBorder = diagonalBorder
         Catch ex As Exception
             Log("method MyCellStyle.GenerateBorder exception: " + ex.Message)
         End Try

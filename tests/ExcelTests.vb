@@ -180,6 +180,59 @@ Public Class ExcelTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A cell's format entry with its font, fill, border and number format code.
+    ''' </summary>
+    Private Shared Function LookOf(doc As SpreadsheetDocument, cell As Cell) As String
+        Dim styles As Stylesheet = doc.WorkbookPart.WorkbookStylesPart.Stylesheet
+        Dim format As CellFormat = styles.CellFormats.ElementAt(If(cell.StyleIndex Is Nothing, 0, CInt(cell.StyleIndex.Value)))
+        Dim code As NumberingFormat = styles.Descendants(Of NumberingFormat)().FirstOrDefault(Function(f) f.NumberFormatId.Value = format.NumberFormatId.Value)
+        Return String.Join("|", format.OuterXml, styles.Fonts.ElementAt(CInt(format.FontId.Value)).OuterXml, styles.Fills.ElementAt(CInt(format.FillId.Value)).OuterXml,
+                           styles.Borders.ElementAt(CInt(format.BorderId.Value)).OuterXml, If(code Is Nothing, "", code.FormatCode.Value))
+    End Function
+
+    <Fact>
+    Public Sub StylingOneCellLeavesEveryOtherCellAsItWas()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target)
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        ' E3 takes A1's style, so E2 stays alone on a format that shares font, fill and border 0
+        ' with the default format, and A1 and B1 share another.
+        Assert.Equal("", sheet1.GetCellObjectByRef("E3").CopyStyle("A1"))
+        Assert.Equal("", sheet1.GetCellObjectByRef("E3").GetStyleObject().SetFontItalic())
+        Dim alone As MyCellStyle = sheet1.GetCellObjectByRef("E2").GetStyleObject()
+        Assert.Equal("", alone.SetFontBold())
+        Assert.Equal("", alone.SetFill("FFFF00"))
+        Assert.Equal("", alone.SetBorder("0000FF"))
+        Dim sharedStyle As MyCellStyle = sheet1.GetCellObjectByRef("B1").GetStyleObject()
+        Assert.Equal("", sharedStyle.SetNumberFormat("0.000"))
+        Assert.Equal("", sharedStyle.SetFontUnderlined())
+        Dim unstyled As MyCellStyle = sheet1.GetCellObjectByRef("B2").GetStyleObject()
+        Assert.Equal("", unstyled.SetNumberFormat("0.00"))
+        Assert.Equal("", unstyled.SetFontBold())
+
+        Dim changed As String() = {"E3", "E2", "B1", "B2"}
+        Using before = SpreadsheetDocument.Open(Fixture("template.xlsx"), False), doc = SaveAndReopen(excel, target)
+            For Each cell As Cell In Sheet(before).Descendants(Of Cell)().Where(Function(c) Not changed.Contains(c.CellReference.Value))
+                Assert.Equal(LookOf(before, cell), LookOf(doc, CellOf(doc, cell.CellReference.Value)))
+            Next
+            Dim styles As Stylesheet = doc.WorkbookPart.WorkbookStylesPart.Stylesheet
+            Dim fontOf = Function(reference As String) styles.Fonts.ElementAt(CInt(CType(styles.CellFormats.ElementAt(CInt(CellOf(doc, reference).StyleIndex.Value)), CellFormat).FontId.Value))
+            Assert.Equal({True, True}, {fontOf("E3").Descendants(Of Bold)().Any(), fontOf("E3").Descendants(Of Italic)().Any()})
+            Assert.True(fontOf("E2").Descendants(Of Bold)().Any())
+            Assert.Contains("FFFFFF00", LookOf(doc, CellOf(doc, "E2")))
+            Assert.Contains("FF0000FF", LookOf(doc, CellOf(doc, "E2")))
+            Assert.EndsWith("0.000", LookOf(doc, CellOf(doc, "B1")))
+            Assert.True(fontOf("B1").Descendants(Of Underline)().Any())
+            Assert.EndsWith("0.00", LookOf(doc, CellOf(doc, "B2")))
+            Assert.True(fontOf("B2").Descendants(Of Bold)().Any())
+            For Each border As Border In styles.Borders.Elements(Of Border)()
+                Assert.Equal({"left", "right", "top", "bottom", "diagonal"}, border.Elements().Select(Function(e) e.LocalName))
+            Next
+            Assert.Empty(New DocumentFormat.OpenXml.Validation.OpenXmlValidator().Validate(doc).Where(Function(e) TypeOf e.Part Is WorkbookStylesPart AndAlso e.Path.XPath.Contains("x:borders")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub NumberFormatIsAddedOnceAndReused()
         Dim target As String = Nothing
