@@ -547,10 +547,12 @@ Public Class MyCell
                 ProcessingExcel.Log("tmpI:" & i.ToString() & ", sortArray(tmpI, 0):" & sortArray(i, 0))
                 ' Replacing from the highest row down keeps a moved reference from moving
                 ' again: with A5, A7 and +2, A7→A9 goes first, then A5→A7. The other order
-                ' would turn both into A9.
+                ' would turn both into A9. Only whole references are replaced, so B5 leaves
+                ' B50 and AB5 alone.
                 If sortArray(i, 0) > 0 Then
-                    ProcessingExcel.Log("replace:" & sortArray(i, 1) & "->" & MyCell.CellReferenceIncrementRow(sortArray(i, 1), parIncrementCount))
-                    result = result.Replace(sortArray(i, 1), MyCell.CellReferenceIncrementRow(sortArray(i, 1), parIncrementCount))
+                    Dim tmpNewReference As String = MyCell.CellReferenceIncrementRow(sortArray(i, 1), parIncrementCount)
+                    ProcessingExcel.Log("replace:" & sortArray(i, 1) & "->" & tmpNewReference)
+                    result = Regex.Replace(result, "(?<![A-Z])" & Regex.Escape(sortArray(i, 1)) & "(?!\d)", Function(m) tmpNewReference)
                 End If
             Next
 

@@ -11,6 +11,10 @@ Public Class MyChart
     Private worksheet As DocumentFormat.OpenXml.Spreadsheet.Worksheet = Nothing
     Private worksheetDrawing As DocumentFormat.OpenXml.Drawing.Spreadsheet.WorksheetDrawing = Nothing
     Private chart As DocumentFormat.OpenXml.Drawing.Charts.Chart = Nothing
+    ''' <summary>
+    ''' The anchor whose graphic frame refers to this chart's part.
+    ''' </summary>
+    Private chartAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = Nothing
 
     Private errorDescription As String = ""
 
@@ -40,12 +44,14 @@ Public Class MyChart
             worksheetDrawing = worksheetDrawingPart.WorksheetDrawing
             ProcessingExcel.Log("worksheetDrawing: ok")
 
-            If worksheetDrawingPart.ChartParts.Count < parChartIndex Then
+            If worksheetDrawingPart.ChartParts.Count <= parChartIndex Then
                 errorDescription = " ChartParts object NOT FOUND!"
                 ProcessingExcel.Log("MyChart.New: " & errorDescription)
                 Exit Sub
             End If
 
+            Dim chartPartId As String = worksheetDrawingPart.GetIdOfPart(worksheetDrawingPart.ChartParts.ElementAt(parChartIndex))
+            chartAnchor = worksheetDrawing.Elements(Of TwoCellAnchor).FirstOrDefault(Function(a) a.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.ChartReference).Any(Function(c) c.Id.Value = chartPartId))
             Dim charSpace As DocumentFormat.OpenXml.Drawing.Charts.ChartSpace = worksheetDrawingPart.ChartParts.ElementAt(parChartIndex).ChartSpace
             ProcessingExcel.Log("charSpace: ok")
 
@@ -109,18 +115,18 @@ Public Class MyChart
             ProcessingExcel.Log("method MyChart.IncrementRowIndex:")
 
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = worksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor).First()
+                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
                 If Not IsNothing(TempTwoCellAnchor) Then
 
                     ' FromMarker and ToMarker are tested separately, so an anchor that spans
-                    ' parRowIndexStart grows instead of moving. For example, from row 3 to row 10,
-                    ' with start 5 and increment 2, gives from 3 to 12. Only the first
-                    ' TwoCellAnchor in the drawing is changed.
-                    If Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text) >= parRowIndexStart Then
+                    ' parRowIndexStart grows instead of moving. Marker rows count from 0 and
+                    ' parRowIndexStart from 1: from row id 3 to row id 10, with start 5 and
+                    ' increment 2, gives from 3 to 12.
+                    If Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text) + 1 >= parRowIndexStart Then
                         TempTwoCellAnchor.FromMarker.RowId.Text = (Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text) + parIncrementRowsCount).ToString
                         ProcessingExcel.Log("increment row in anchor (FromMarker)")
                     End If
-                    If Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) >= parRowIndexStart Then
+                    If Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) + 1 >= parRowIndexStart Then
                         TempTwoCellAnchor.ToMarker.RowId.Text = (Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) + parIncrementRowsCount).ToString
                         ProcessingExcel.Log("increment row in anchor (ToMarker)")
                     End If
@@ -170,7 +176,7 @@ Public Class MyChart
         Return result
     End Function
     ''' <summary>
-    ''' Adds the same offset to both marker rows of the first anchor, so the chart moves and keeps
+    ''' Adds the same offset to both marker rows of the chart's anchor, so the chart moves and keeps
     ''' its height. Returns "" on success, "TwoCellAnchor not found!" when there is no anchor, or
     ''' ERR_000_EXCEPTION if anything throws.
     ''' </summary>
@@ -179,14 +185,14 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.MoveVerticallyByRows:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = worksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor).First()
+                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
                 If Not IsNothing(TempTwoCellAnchor) Then
 
-                    'if we move backwards (negative delta) - check the first row in TwoCellAnchor
+                    'if we move backwards (negative delta) - check the first row in TwoCellAnchor, so the chart stops at row 0
                     If parRowsOffsetCount < 0 Then
                         Dim FromMarkerRowId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text)
-                        If FromMarkerRowId < parRowsOffsetCount Then
-                            parRowsOffsetCount = FromMarkerRowId
+                        If FromMarkerRowId < -parRowsOffsetCount Then
+                            parRowsOffsetCount = -FromMarkerRowId
                         End If
                     End If
                     ProcessingExcel.Log("parRowsOffsetCount:" & parRowsOffsetCount.ToString)
@@ -210,7 +216,7 @@ Public Class MyChart
         Return result
     End Function
     ''' <summary>
-    ''' Adds the same offset to both marker column ids of the first anchor, so the chart moves and
+    ''' Adds the same offset to both marker column ids of the chart's anchor, so the chart moves and
     ''' keeps its width. Return values match MoveVerticallyByRows.
     ''' </summary>
     Public Function MoveHorizontallyByCols(parColsOffsetCount As Integer) As String
@@ -218,14 +224,14 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.MoveHorizontallyByCols:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = worksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor).First()
+                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
                 If Not IsNothing(TempTwoCellAnchor) Then
 
-                    'if we move backwards (negative delta) - check the first column in TwoCellAnchor
+                    'if we move backwards (negative delta) - check the first column in TwoCellAnchor, so the chart stops at column 0
                     If parColsOffsetCount < 0 Then
                         Dim FromMarkerColId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.ColumnId.Text)
-                        If FromMarkerColId < parColsOffsetCount Then
-                            parColsOffsetCount = FromMarkerColId
+                        If FromMarkerColId < -parColsOffsetCount Then
+                            parColsOffsetCount = -FromMarkerColId
                         End If
                     End If
                     ProcessingExcel.Log("parColsOffsetCount:" & parColsOffsetCount.ToString)
@@ -259,7 +265,7 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.ChangeHorizontalSize:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = worksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor).First()
+                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
                 If Not IsNothing(TempTwoCellAnchor) Then
 
                     'if we move backwards (negative delta) - check the first column in TwoCellAnchor
@@ -295,7 +301,7 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.ChangeVerticalSize:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = worksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor).First()
+                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
                 If Not IsNothing(TempTwoCellAnchor) Then
 
                     'if we move backwards (negative delta) - check the first row in TwoCellAnchor

@@ -163,8 +163,10 @@ Public Class MyWorkSheet
                 Next
             Next
 
-            ' The Drawing count is taken once, before any chart is changed.
-            For index As Integer = 0 To worksheet.Descendants(Of Spreadsheet.Drawing)().Count() - 1 'update all anchors of worksheet
+            ' One MyChart per chart part of the sheet's drawing, counted once before any chart is
+            ' changed; a sheet without a drawing has none.
+            Dim tmpChartCount As Integer = If(worksheet.WorksheetPart.DrawingsPart Is Nothing, 0, worksheet.WorksheetPart.DrawingsPart.ChartParts.Count())
+            For index As Integer = 0 To tmpChartCount - 1 'update all anchors of worksheet
                 Dim tmpChart As New MyChart(documentExcel, worksheet, index)
                 tmpChart.IncrementRowIndex(tmpInsertedRowIndex, parInsertedRowCount)
             Next
@@ -174,11 +176,14 @@ Public Class MyWorkSheet
                 If Not IsNothing(documentExcel.WorkbookPart.CalculationChainPart.CalculationChain) Then
                     ProcessingExcel.Log("CalculationChainPart(2): ok")
 
-                    ' Only entries whose SheetId matches this sheet move; other sheets' chain
-                    ' entries keep their references.
-                    For Each tmpCC In documentExcel.WorkbookPart.CalculationChainPart.CalculationChain.Descendants(Of CalculationCell)().Where(Function(cc) cc.SheetId = sheetId)
+                    ' Only entries of this sheet move; other sheets' chain entries keep their
+                    ' references. An entry without SheetId belongs to the sheet of the entry
+                    ' before it.
+                    Dim tmpChainSheetId As String = ""
+                    For Each tmpCC In documentExcel.WorkbookPart.CalculationChainPart.CalculationChain.Descendants(Of CalculationCell)()
+                        If tmpCC.SheetId IsNot Nothing Then tmpChainSheetId = tmpCC.SheetId.Value.ToString()
                         ProcessingExcel.Log("tmpCC.CellReference:" & tmpCC.CellReference.Value)
-                        If MyCell.GetRowIndex(tmpCC.CellReference.Value) >= tmpInsertedRowIndex Then
+                        If tmpChainSheetId = sheetId AndAlso MyCell.GetRowIndex(tmpCC.CellReference.Value) >= tmpInsertedRowIndex Then
                             ProcessingExcel.Log("* increment")
                             tmpCC.CellReference = MyCell.CellReferenceIncrementRow(tmpCC.CellReference, parInsertedRowCount)
                         Else

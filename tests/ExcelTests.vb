@@ -294,6 +294,46 @@ Public Class ExcelTests
         End Using
     End Sub
 
+    Private Shared Function AnchorRows(doc As SpreadsheetDocument) As String()
+        Return Sheet(doc).WorksheetPart.DrawingsPart.WorksheetDrawing.Elements(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor)().Select(
+            Function(a) a.Descendants(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualDrawingProperties)().Single().Name.Value & " " & a.FromMarker.RowId.Text & "-" & a.ToMarker.RowId.Text).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub InsertRowsMovesEveryChartWholeReferencesAndTheInheritedCalcChain()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target, "charts.xlsx")
+        Assert.Equal("", excel.GetWorkSheetObjectByIndex(0, "").InsertRows(5, 2))
+        Using doc = SaveAndReopen(excel, target)
+            ' Sales Chart's top is the insert row (row id 4), so it moves too.
+            Assert.Equal({"Sales Chart 6-16", "Cost Chart 22-32"}, AnchorRows(doc))
+            Dim series = Sheet(doc).WorksheetPart.DrawingsPart.ChartParts.Select(Function(p) String.Join(" ", p.ChartSpace.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Formula)().Select(Function(f) f.Text)))
+            Assert.Equal({"Data!$A$7:$A$52 Data!$B$7:$B$52", "Data!$A$7:$A$52 Data!$C$7:$C$52"}, series)
+            Assert.Equal("SUM(B7:B52)", CellOf(doc, "B53").CellFormula.Text)
+            Assert.Equal("B7+B52", CellOf(doc, "C53").CellFormula.Text)
+            Assert.Equal({"C2", "B53", "C53", "A2", "A6"}, doc.WorkbookPart.CalculationChainPart.CalculationChain.Elements(Of CalculationCell)().Select(Function(c) c.CellReference.Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChartsAreFoundByNameAndIndexAndStopAtTheFirstRowAndColumn()
+        Dim target As String = Nothing
+        Dim excel As ProcessingExcel = OpenExcel(target, "charts.xlsx")
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        Dim err As String = ""
+        Assert.Equal("", sheet1.GetChartObjectByName("Cost Chart", err).MoveVerticallyByRows(2))
+        Assert.Null(sheet1.GetChartObjectByIndex(2, err))
+        Assert.NotEqual("", err)
+        Dim sales As MyChart = sheet1.GetChartObjectByIndex(0, err)
+        Assert.Equal("", sales.MoveVerticallyByRows(-5))
+        Assert.Equal("", sales.MoveHorizontallyByCols(-5))
+        Using doc = SaveAndReopen(excel, target)
+            Assert.Equal({"Sales Chart 0-10", "Cost Chart 22-32"}, AnchorRows(doc))
+            Dim salesAnchor = Sheet(doc).WorksheetPart.DrawingsPart.WorksheetDrawing.Elements(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor)().First()
+            Assert.Equal({"0", "6"}, {salesAnchor.FromMarker.ColumnId.Text, salesAnchor.ToMarker.ColumnId.Text})
+        End Using
+    End Sub
+
     <Fact>
     Public Sub FormulaReferencesMoveFromTheInsertRowWithoutMovingTwice()
         Assert.Equal("A11+A13*C1", MyCell.CellFormulaIncrementRow("A9+A11*C1", 2, 2))

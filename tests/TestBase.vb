@@ -43,10 +43,10 @@ Public MustInherit Class TestBase
         Return WordprocessingDocument.Open(target, False)
     End Function
 
-    Protected Function OpenExcel(ByRef target As String) As ProcessingExcel
+    Protected Function OpenExcel(ByRef target As String, Optional fixtureName As String = "template.xlsx") As ProcessingExcel
         Dim excel As New ProcessingExcel()
         target = NewPath("xlsx")
-        If excel.OpenDocument(Fixture("template.xlsx"), target, "") <> "" Then Throw New InvalidOperationException("template not opened")
+        If excel.OpenDocument(Fixture(fixtureName), target, "") <> "" Then Throw New InvalidOperationException("template not opened")
         Return excel
     End Function
 
