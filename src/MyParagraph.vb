@@ -832,7 +832,8 @@ Partial Public Class MyParagraph
                 If parIsSetAsTextIfXMLParseError Then
                     Log("set new text")
 
-                    For Each myRuns As Run In Me.paragraph.Elements(Of Run)
+                    ' ToList takes a snapshot, so every run goes, not only the first.
+                    For Each myRuns As Run In Me.paragraph.Elements(Of Run).ToList()
                         myRuns.RemoveAllChildren()
                         myRuns.Remove()
                     Next
@@ -986,7 +987,9 @@ Partial Public Class MyParagraph
                 Log("run(" & iCounter.ToString & ") text:" & currentMyRun.GetAsText)
                 Dim bSpaceOrEmpty As Boolean = currentMyRun.GetAsText().Trim = ""
                 Log("bSpaceOrEmpty:" & bSpaceOrEmpty.ToString)
-                If previousMyRun Is Nothing Then
+                ' Only runs that directly follow each other merge; a bookmark start or end, or any
+                ' other element, between two runs starts a new chain.
+                If previousMyRun Is Nothing OrElse r.PreviousSibling() IsNot previousMyRun.run Then
                     previousMyRun = currentMyRun
                     Log("first element")
                 Else
@@ -1001,7 +1004,7 @@ Partial Public Class MyParagraph
 
                                 ' A run holding both a break and text is split in two. The
                                 ' original keeps the break, and a copy placed right after it keeps
-                                ' the text.
+                                ' the text; the next matching runs merge into the copy.
                                 Dim tmpMyRun As New MyRun(currentMyRun)
 
                                 tmpMyRun.RemoveChildElementByType("break")
@@ -1010,6 +1013,7 @@ Partial Public Class MyParagraph
 
                                 paragraph.InsertAfter(Of Run)(tmpMyRun.run, currentMyRun.run)
                                 currentMyRun = tmpMyRun
+                                previousMyRun = currentMyRun
                             End If
                         Else
 

@@ -28,10 +28,10 @@ Public Class MyRun
     ''' </summary>
     ''' copy constructor
     Public Sub New(parMyRun As MyRun)
-        ' Both wrappers share the same Run element, so an edit through either one changes the same
-        ' node. isInHeader is not copied and stays False.
-        run = parMyRun.run
-        runProperties = parMyRun.runProperties
+        ' The copy wraps a deep clone of the Run, so an edit through it leaves the original alone.
+        ' isInHeader is not copied and stays False.
+        run = parMyRun.run.CloneNode(True)
+        runProperties = run.RunProperties
     End Sub
 
     ''' <summary>
@@ -210,11 +210,7 @@ Public Class MyRun
                                     Dim p As ImagePart = document.MainDocumentPart.GetPartById(style)
                                     If Not p Is Nothing Then
                                         Dim imageType As ImageFormat = ImageFormat.Emf
-                                        Dim newImage As System.Drawing.Image = System.Drawing.Image.FromStream(p.GetStream())
-                                        newImage.Save(p.GetStream(), ImageFormat.Png)
-                                        Dim ii(p.GetStream().Length) As Byte
-                                        p.GetStream.Read(ii, 0, p.GetStream.Length)
-                                        Dim imageAsString As String = Convert.ToBase64String(ii)
+                                        Dim imageAsString As String = GetImageAsBase64String(p)
                                         If imageAsString <> "" Then
                                             GetTextInHtmlFormat &= "<img style=""" & imageCSS & """ src=""data:image/png;base64," & imageAsString & """/>"
                                         End If
@@ -310,13 +306,11 @@ Public Class MyRun
             If Not img Is Nothing Then
                 Dim newImage As System.Drawing.Image = System.Drawing.Image.FromStream(img.GetStream())
                 ProcessingWord.Log("1")
-                newImage.Save(img.GetStream(), ImageFormat.Png)
+                ' The PNG is made in memory, so the image part keeps its own bytes.
+                Dim pngStream As New IO.MemoryStream()
+                newImage.Save(pngStream, ImageFormat.Png)
                 ProcessingWord.Log("2")
-                Dim ii(img.GetStream().Length) As Byte
-                ProcessingWord.Log("3")
-                img.GetStream.Read(ii, 0, img.GetStream.Length)
-                ProcessingWord.Log("4")
-                GetImageAsBase64String = Convert.ToBase64String(ii)
+                GetImageAsBase64String = Convert.ToBase64String(pngStream.ToArray())
                 ProcessingWord.Log("5")
             End If
         Catch ex As Exception
@@ -347,11 +341,7 @@ Public Class MyRun
                                     Dim p As ImagePart = document.MainDocumentPart.GetPartById(style)
                                     If Not p Is Nothing Then
                                         Dim imageType As ImageFormat = ImageFormat.Emf
-                                        Dim newImage As System.Drawing.Image = System.Drawing.Image.FromStream(p.GetStream())
-                                        newImage.Save(p.GetStream(), ImageFormat.Png)
-                                        Dim ii(p.GetStream().Length) As Byte
-                                        p.GetStream.Read(ii, 0, p.GetStream.Length)
-                                        Dim imageAsString As String = Convert.ToBase64String(ii)
+                                        Dim imageAsString As String = GetImageAsBase64String(p)
                                         If imageAsString <> "" Then
                                             GetEmbededInHtmlFormat &= "<img style=""" & imageCSS & """ src=""data:image/png;base64," & imageAsString & """/>"
                                         End If

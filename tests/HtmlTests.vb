@@ -20,6 +20,48 @@ Public Class HtmlTests
         Assert.Contains("<span  id=""be_7"" name=""Html"">]</span><img style=""position:relative;"" src=""data:image/png;base64,iVBORw0KGgo", html)
     End Sub
 
+    ''' <summary>
+    ''' Each paragraph's texts, breaks and bookmark bounds in document order.
+    ''' </summary>
+    Private Shared Function Contents(body As Body) As String()
+        Return body.Elements(Of Paragraph)().Select(Function(p) String.Concat(p.Descendants().Select(Function(e)
+                If TypeOf e Is Text Then Return CType(e, Text).Text
+                If TypeOf e Is Break Then Return "|"
+                If TypeOf e Is BookmarkStart Then Return "[" & CType(e, BookmarkStart).Name.Value & ":"
+                If TypeOf e Is BookmarkEnd Then Return "]"
+                Return ""
+            End Function))).ToArray()
+    End Function
+
+    Private Shared Function ReadAll(part As ImagePart) As Byte()
+        Using stream = part.GetStream(IO.FileMode.Open, IO.FileAccess.Read), copy As New IO.MemoryStream()
+            stream.CopyTo(copy)
+            Return copy.ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub RenderingRunsWithPropertiesKeepsTextBookmarksAndPictures()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target, "letter.docx")
+        Dim list As MyBookmarksList = word.GetBookmarksListObject()
+        list.InsertBookmarkText("Contoso", "Client")
+        list.InsertBookmarkText("12 Main Street" & vbCrLf & "Springfield", "Addr")
+        Dim before As String() = Contents(word.environment.document.MainDocumentPart.Document.Body)
+        Dim picture As Byte() = ReadAll(word.environment.document.MainDocumentPart.ImageParts.Single())
+        Dim html As String = word.GetDocumentAsHTML()
+        Assert.Contains("Dear </span><span  id=""bs_0"" name=""Client"">[</span><span style=""font-family:Arial;"">Contoso</span><span  id=""be_0"" name=""Client"">]</span><span style=""font-family:Arial;"">,</span>", html)
+        Assert.Contains(">[</span><span style=""font-family:Arial;"">12 Main Street<br>" & vbLf & "Springfield</span><span  id=""be_1""", html)
+        Assert.Contains(">Line one</span><span style=""font-family:Arial;""><br></span><span style=""font-family:Arial;"">Line two, three</span></div>", html)
+        Dim png As Byte() = Convert.FromBase64String(System.Text.RegularExpressions.Regex.Match(html, "base64,([^""]*)").Groups(1).Value)
+        Assert.Equal({&H89, &H50, &H4E, &H47}, png.Take(4).Select(Function(b) CInt(b)))
+        Assert.Equal({&H49, &H45, &H4E, &H44, &HAE, &H42, &H60, &H82}, png.Skip(png.Length - 8).Select(Function(b) CInt(b)))
+        Using doc = SaveAndReopen(word, target)
+            Assert.Equal(before, Contents(doc.MainDocumentPart.Document.Body))
+            Assert.Equal(picture, ReadAll(doc.MainDocumentPart.ImageParts.Single()))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub DocumentWithoutHeaderStillRendersItsBody()
         Dim target As String = Nothing

@@ -98,11 +98,12 @@ Public Class ParagraphTests
         Assert.Equal("", list.GetParagraphObject("00000002").ChangeAsText("Changed"))
         Assert.Equal(Errors.FunctionErrors.ERR_003_EMPTY_PARAMETERS, list.GetParagraphObject("00000003").ChangeAsText(" "))
         Assert.Equal("", list.GetParagraphObject("00000003").ChangeAsXML("<w:p " & W & "><w:r><w:t>Replaced</w:t></w:r></w:p>"))
-        Assert.Equal("", list.GetParagraphObject("00000004").ChangeAsXML("<w:p>raw"))
-        Assert.Equal(Errors.FunctionErrors.ERR_004_XML_PARSE_ERROR, list.GetParagraphObject("00000001").ChangeAsXML("<w:p>raw", False))
+        ' Unparsable XML replaces every run of the paragraph, two here, by the given text.
+        Assert.Equal("", list.GetParagraphObject("00000001").ChangeAsXML("<w:p>raw"))
+        Assert.Equal(Errors.FunctionErrors.ERR_004_XML_PARSE_ERROR, list.GetParagraphObject("00000004").ChangeAsXML("<w:p>raw", False))
 
         Using doc = SaveAndReopen(word, target)
-            Assert.Equal({"Hello ACME", "Changed", "Replaced", "<w:p>raw"}, Texts(doc).Take(4))
+            Assert.Equal({"<w:p>raw", "Changed", "Replaced", "Sub"}, Texts(doc).Take(4))
             Dim replaced As Paragraph = doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().ElementAt(2)
             Assert.Equal("00000003", replaced.ParagraphId.Value)
             Assert.Null(replaced.ParagraphProperties)

@@ -27,10 +27,10 @@ Public MustInherit Class TestBase
     ''' <summary>
     ''' Opens the Word template into a new download copy.
     ''' </summary>
-    Protected Function OpenWord(ByRef target As String) As ProcessingWord
+    Protected Function OpenWord(ByRef target As String, Optional fixtureName As String = "template.docx") As ProcessingWord
         Dim word As New ProcessingWord()
         target = NewPath("docx")
-        If word.OpenDocument(Fixture("template.docx"), target) <> "" Then Throw New InvalidOperationException("template not opened")
+        If word.OpenDocument(Fixture(fixtureName), target) <> "" Then Throw New InvalidOperationException("template not opened")
         Return word
     End Function
 
