@@ -50,9 +50,10 @@ Public Class MyChart
                 Exit Sub
             End If
 
-            Dim chartPartId As String = worksheetDrawingPart.GetIdOfPart(worksheetDrawingPart.ChartParts.ElementAt(parChartIndex))
+            Dim chartPart As DocumentFormat.OpenXml.Packaging.ChartPart = worksheetDrawingPart.ChartParts.ElementAt(parChartIndex)
+            Dim chartPartId As String = worksheetDrawingPart.GetIdOfPart(chartPart)
             chartAnchor = worksheetDrawing.Elements(Of TwoCellAnchor).FirstOrDefault(Function(a) a.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.ChartReference).Any(Function(c) c.Id.Value = chartPartId))
-            Dim charSpace As DocumentFormat.OpenXml.Drawing.Charts.ChartSpace = worksheetDrawingPart.ChartParts.ElementAt(parChartIndex).ChartSpace
+            Dim charSpace As DocumentFormat.OpenXml.Drawing.Charts.ChartSpace = chartPart.ChartSpace
             ProcessingExcel.Log("charSpace: ok")
 
             If Not IsNothing(charSpace) Then
