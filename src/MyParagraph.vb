@@ -988,8 +988,9 @@ Partial Public Class MyParagraph
                 Dim bSpaceOrEmpty As Boolean = currentMyRun.GetAsText().Trim = ""
                 Log("bSpaceOrEmpty:" & bSpaceOrEmpty.ToString)
                 ' Only runs that directly follow each other merge; a bookmark start or end, or any
-                ' other element, between two runs starts a new chain.
-                If previousMyRun Is Nothing OrElse r.PreviousSibling() IsNot previousMyRun.run Then
+                ' other element, between two runs starts a new chain. So does a run holding a break,
+                ' since text added to its last text element could land before that break.
+                If previousMyRun Is Nothing OrElse r.PreviousSibling() IsNot previousMyRun.run OrElse previousMyRun.IsHaveBreak Then
                     previousMyRun = currentMyRun
                     Log("first element")
                 Else
@@ -1000,11 +1001,12 @@ Partial Public Class MyParagraph
                         Log("IsRunPropertiesEqual: TRUE")
                         If currentMyRun.IsHaveBreak Then
                             Log("IsHaveBreak: TRUE")
-                            If currentMyRun.GetAsText() <> "" Then
+                            ' A run whose breaks all come before its text is split in two. The
+                            ' original keeps the break, and a copy placed right after it keeps the
+                            ' text; the next matching runs merge into the copy. A run with text
+                            ' before a break stays whole, and the next run starts a new chain.
+                            If currentMyRun.GetAsText() <> "" AndAlso Not currentMyRun.run.Elements(Of Break)().Any(Function(b) b.ElementsBefore().OfType(Of Text)().Any()) Then
 
-                                ' A run holding both a break and text is split in two. The
-                                ' original keeps the break, and a copy placed right after it keeps
-                                ' the text; the next matching runs merge into the copy.
                                 Dim tmpMyRun As New MyRun(currentMyRun)
 
                                 tmpMyRun.RemoveChildElementByType("break")

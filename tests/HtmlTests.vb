@@ -63,6 +63,21 @@ Public Class HtmlTests
     End Sub
 
     <Fact>
+    Public Sub MergingRunsKeepsTextAndBreaksInOrder()
+        Dim target As String = Nothing
+        Dim word As ProcessingWord = OpenWord(target, "breaks.docx")
+        Dim expected As String() = {"Hello World|Next", "World|Next", "Dear Sir|Body", "To: |Street 1", "Alpha Beta|Gamma"}
+        Dim inOrder As Func(Of String, String) = Function(html) System.Text.RegularExpressions.Regex.Replace(html.Replace("<br>", "|"), "<[^>]*>|\n", "")
+        Dim third As MyParagraph = word.GetParagraphsListObject().GetParagraphObject("20000003")
+        Assert.Equal(expected(2), inOrder(third.GetAsHTML()))
+        Assert.Equal(expected(2), inOrder(third.GetAsXML().Replace("<w:br />", "<br>")))
+        Assert.Equal(String.Concat(expected), inOrder(word.GetDocumentAsHTML()))
+        Using doc = SaveAndReopen(word, target)
+            Assert.Equal(expected, Contents(doc.MainDocumentPart.Document.Body))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DocumentWithoutHeaderStillRendersItsBody()
         Dim target As String = Nothing
         Dim word As ProcessingWord = OpenWord(target)
