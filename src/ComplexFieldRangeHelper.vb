@@ -65,9 +65,9 @@ Public Class ComplexFieldRangeHelper
         Dim currentWordElement As OpenXmlElement = endElement
         Dim reachedBeginField As Boolean = False
         Dim linkedTextBlocks = FileOrganizer.UniqueObjectList(Of SdtType).Create
-        ' The list starts from the body's checkobxes, not only from this range. Ole containers
-        ' found in the range are then added to it.
-        Me.CheckBoxList = FileOrganizer.UniqueObjectList(Of FormCheckBox).Import(xml.body.checkobxes)
+        ' The list holds the body's checkobxes that the walk meets in this range, and the ole
+        ' containers found in it.
+        Me.CheckBoxList = FileOrganizer.UniqueObjectList(Of FormCheckBox).Create
         While reachedBeginField = False
             If TypeOf currentWordElement Is SdtElement Then
                 Dim mySdt = MySdtCreator.CollectSdtValues(currentWordElement)
@@ -78,6 +78,8 @@ Public Class ComplexFieldRangeHelper
                 'Added Drawing capture
             ElseIf TypeOf currentWordElement Is DocumentFormat.OpenXml.Drawing.Blip Then 'blip is pic
                 Me.Graphics = True
+            ElseIf FormCheckBox.IsLegacyCheckBox(currentWordElement) Then
+                Me.CheckBoxList.AddObjectToList(xml.body.checkobxes.Find(Function(cb) cb.element Is currentWordElement))
             ElseIf TypeOf currentWordElement Is OpenXmlUnknownElement Then
                 ' The walk is backward, so OleControlValue holds the container closest to the end
                 ' element.
@@ -197,9 +199,9 @@ Public Class ComplexFieldRangeHelper
         Get
             Dim run = DocumentStore.GetParentOfType(Of Run)(StartElement)
             Dim pg = DocumentStore.GetParentOfType(Of Paragraph)(run)
-            ' Index 0 is the paragraph properties only when they exist. Without them this returns
-            ' False even if the run is first.
-            Return pg.ParagraphProperties IsNot Nothing AndAlso run Is pg.ChildElements(1)
+            ' Index 0 is the paragraph properties when they exist; without them the run must be
+            ' child 0.
+            Return run Is pg.ChildElements(If(pg.ParagraphProperties Is Nothing, 0, 1))
             'First (0) child is PPR, so (1) is First child is first run.
         End Get
     End Property

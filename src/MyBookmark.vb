@@ -114,13 +114,14 @@ Public Class MyBookmark
         DeleteInnerText = ""
 
         Try
-            ' Removal stops at the first BookmarkEnd of any id, and only siblings are removed. If
-            ' no end follows, everything after the start in the parent is removed.
+            ' Removal stops at the BookmarkEnd with this id, and only siblings are removed; ends
+            ' of other bookmarks stay. If no end follows, everything after the start in the parent
+            ' is removed.
             For Each el As OpenXmlElement In bookmark.ElementsAfter.ToList()
                 If Not TypeOf el Is BookmarkEnd Then
                     el.Remove()
                     Log("Remove: OK")
-                Else
+                ElseIf CType(el, BookmarkEnd).Id.Value = CType(bookmark, BookmarkStart).Id.Value Then
                     Exit For
                 End If
             Next
@@ -137,13 +138,13 @@ Public Class MyBookmark
         Delete = ""
 
         Try
-            ' The start is removed only when a BookmarkEnd is reached among its siblings.
-            ' Otherwise the content is removed but the start stays.
+            ' The start is removed only when its own BookmarkEnd is reached among its siblings;
+            ' ends of other bookmarks stay. Otherwise the content is removed but the start stays.
             For Each el As OpenXmlElement In bookmark.ElementsAfter.ToList()
                 If Not TypeOf el Is BookmarkEnd Then
                     el.Remove()
                     Log("Remove: OK")
-                Else
+                ElseIf CType(el, BookmarkEnd).Id.Value = CType(bookmark, BookmarkStart).Id.Value Then
                     el.Remove()
                     bookmark.Remove()
                     Exit For
@@ -211,7 +212,7 @@ Public Class MyBookmark
                 Dim counter As Integer = 0
                 For Each header In arrParargaphs
                     ' Если заголовок не пустой
-                    If header.Length > 2 Then
+                    If header.Replace(vbLf, "").Length > 0 Then
 
                         ' Если это не первая строка заголовка
                         If counter > 0 Then

@@ -437,8 +437,8 @@ EXITTRY:
             Dim stream As System.IO.MemoryStream = New System.IO.MemoryStream(New UTF8Encoding(True).GetPreamble().Concat(Encoding.UTF8.GetBytes(parValue)).ToArray())
 
             ' The same id names both the import part and the AltChunk that refers to it. The
-            ' two must match for the HTML to be found.
-            Dim sNewAltChunkID As String = "id_" + Int(1000 * Rnd()).ToString
+            ' two must match for the HTML to be found, and no other part may hold it.
+            Dim sNewAltChunkID As String = "id_" + Guid.NewGuid().ToString("N")
 
             'create AlternativeFormatImportPart
             Dim part As AlternativeFormatImportPart = environment.document.MainDocumentPart.AddAlternativeFormatImportPart(AlternativeFormatImportPartType.Html, sNewAltChunkID)
@@ -493,18 +493,19 @@ EXIT_TRY:
             Dim bm As System.Windows.Media.Imaging.BitmapImage
             Dim bCorrupted As Boolean = False
 
-            bCorrupted = False
             bookmarkMy = GetBookmarkStartByName(parName)
+            ' A bookmark in a header takes the picture into that header's part.
+            bCorrupted = bookmarkMy.Ancestors(Of Header)().Any()
 
-            Dim fs = File.OpenRead(parSignaturePath)
-            bm = New System.Windows.Media.Imaging.BitmapImage()
-            bm.BeginInit()
-            ' OnLoad makes EndInit read the whole image into memory, which is why the stream
-            ' can be closed right after.
-            bm.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
-            bm.StreamSource = fs
-            bm.EndInit()
-            fs.Close()
+            Using fs = File.OpenRead(parSignaturePath)
+                bm = New System.Windows.Media.Imaging.BitmapImage()
+                bm.BeginInit()
+                ' OnLoad makes EndInit read the whole image into memory, which is why the stream
+                ' can be closed right after.
+                bm.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
+                bm.StreamSource = fs
+                bm.EndInit()
+            End Using
 
             Dim iPixelWidth = bm.PixelWidth
             Dim iPixelHeight = bm.PixelHeight
@@ -549,14 +550,16 @@ EXIT_TRY:
             End If
 
             ' The part type comes from the last three characters of the path, compared
-            ' case-insensitively. Only gif, jpg and png are mapped.
+            ' case-insensitively: gif, jpg or jpeg, png and bmp are mapped.
             sFileExtention = Right(parSignaturePath, 3)
 
             Select Case sFileExtention.ToLower()
                 Case "gif"
                     curImagePartType = DocumentFormat.OpenXml.Packaging.ImagePartType.Gif
-                Case "jpg"
+                Case "jpg", "peg"
                     curImagePartType = DocumentFormat.OpenXml.Packaging.ImagePartType.Jpeg
+                Case "bmp"
+                    curImagePartType = DocumentFormat.OpenXml.Packaging.ImagePartType.Bmp
                 Case "png"
                     curImagePartType = DocumentFormat.OpenXml.Packaging.ImagePartType.Png
             End Select
@@ -634,7 +637,7 @@ EXIT_TRY:
             Dim inline1_Example = New Inline(New DocumentFormat.OpenXml.OpenXmlElement() {
         New Extent() With {.Cx = widthEmus, .Cy = heightEmus},
         New EffectExtent() With {.LeftEdge = 0L, .TopEdge = 0L, .RightEdge = 0L, .BottomEdge = 0L},
-        New DocProperties() With {.Id = DirectCast(1UI, System.UInt32), .Name = "SignaturePicture"},
+        New DocProperties() With {.Id = bookmarkMy.Ancestors().Last().Descendants(Of DocProperties)().Select(Function(d) d.Id.Value).DefaultIfEmpty(0UI).Max() + 1UI, .Name = "SignaturePicture"},
         New NonVisualGraphicFrameDrawingProperties(
                     New DocumentFormat.OpenXml.Drawing.GraphicFrameLocks() With {.NoChangeAspect = True}),
         New DocumentFormat.OpenXml.Drawing.Graphic(

@@ -54,8 +54,8 @@ Public Class BookmarkTests
         Assert.Equal("", word.GetBookmarksListObject().InsertBookmarkText("Line one" & vbCr & "x" & vbCr & "A" & vbTab & "B and C", "Html"))
         Using doc = SaveAndReopen(word, target)
             Dim run As Run = doc.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().Single(Function(b) b.Name.Value = "Html").NextSibling(Of Run)()
-            Assert.Equal("Line oneAB and C", run.InnerText)
-            Assert.Single(run.Elements(Of Break)())
+            Assert.Equal("Line onexAB and C", run.InnerText)
+            Assert.Equal(2, run.Elements(Of Break)().Count())
             Assert.Single(run.Elements(Of TabChar)())
         End Using
     End Sub
@@ -63,6 +63,8 @@ Public Class BookmarkTests
     <Fact>
     Public Sub InsertHtmlAddsAnAltChunkAfterTheBookmarksParagraph()
         Dim target As String = Nothing
+        ' Each process starts Rnd's sequence afresh; Rnd(-1) does the same for each processing here.
+        Rnd(-1)
         Dim word As ProcessingWord = OpenWord(target)
         Dim list As MyBookmarksList = word.GetBookmarksListObject()
         Assert.Equal("", list.InsertBookmarkHtml("<p><b>Bold</b> news</p>", "Html"))
@@ -79,13 +81,28 @@ Public Class BookmarkTests
                 End Using
             Next
         End Using
+        ' The filled copy is processed again.
+        Rnd(-1)
+        Dim again As New ProcessingWord()
+        Dim second As String = NewPath("docx")
+        Assert.Equal("", again.OpenDocument(target, second))
+        Assert.Equal("", again.GetBookmarksListObject().InsertBookmarkHtml("<p>Again</p>", "Html"))
+        Using doc = SaveAndReopen(again, second)
+            Assert.Equal(3, doc.MainDocumentPart.AlternativeFormatImportParts.Count())
+        End Using
     End Sub
 
     <Fact>
     Public Sub DeleteTextKeepsTheBookmarkAndDeleteBookmarkRemovesIt()
         Dim target As String = Nothing
         Dim word As ProcessingWord = OpenWord(target)
+        ' Greeting spans "Hello " and ends inside Client, before its text.
+        Dim client As BookmarkStart = word.environment.document.MainDocumentPart.Document.Body.Descendants(Of BookmarkStart)().First()
+        client.Parent.PrependChild(New BookmarkStart() With {.Id = "20", .Name = "Greeting"})
+        client.InsertAfterSelf(New BookmarkEnd() With {.Id = "20"})
         Dim list As MyBookmarksList = word.GetBookmarksListObject()
+        Assert.Equal("", list.DeleteTextInBookmark("Client"))
+        Assert.Equal("", list.GetBookmarkText("Client"))
         Assert.Equal("", list.DeleteTextInBookmark("Del"))
         Assert.Equal("", list.GetBookmarkText("Del"))
         Assert.Equal("", list.DeleteBookmark("Client"))
@@ -97,6 +114,7 @@ Public Class BookmarkTests
             Assert.Contains(body.Descendants(Of BookmarkStart)(), Function(b) b.Name.Value = "Del")
             Assert.DoesNotContain(body.Descendants(Of BookmarkStart)(), Function(b) b.Name.Value = "Client")
             Assert.DoesNotContain("ACME", body.InnerText)
+            Assert.Equal({"20", "1"}, body.Descendants(Of BookmarkEnd)().Take(2).Select(Function(e) e.Id.Value))
         End Using
     End Sub
 

@@ -56,6 +56,8 @@ Public Class ComplexFieldTests
     Public Sub RangeWithoutCheckBoxes()
         Dim begin As New FieldChar() With {.FieldCharType = FieldCharValues.Begin}
         Using doc = CreateDocument(" PAGE ", begin, BoldRun(New Text("1")))
+            ' A check box elsewhere in the body is not in the range.
+            doc.MainDocumentPart.Document.Body.PrependChild(New Paragraph(BoldRun(LegacyCheckBox())))
             Dim range As New ComplexFieldRangeHelper(begin, LastFieldChar(doc), New OOXMLExaminer(doc))
             Assert.False(range.ContainsCheckBoxesOrOleControls)
             Assert.False(range.HasSingleCheckBoxAttachedToControl)
