@@ -93,9 +93,8 @@ Public Class MyRow
         Dim result As String = ""
 
         Try
-            ' This removes the whole row element, cells included, from its parent, not only its
-            ' cells.
-            currentRow.Remove()
+            ' Only the cells go; the row keeps its index, height and style.
+            currentRow.RemoveAllChildren(Of Cell)()
         Catch ex As Exception
             result = Errors.FunctionErrors.ERR_000_EXCEPTION
             ProcessingExcel.Log("method MyRow.Clear exception: " + ex.Message)
@@ -205,8 +204,8 @@ Public Class MyRow
         End Try
 
         ' Returns the new index, for example row 7 with increment 2 gives 9, or the current index
-        ' if the shift failed.
-        Dim result As Integer = CInt(currentRow.RowIndex.Value)
+        ' if the shift failed; 0 when there is no row or it has no index.
+        Dim result As Integer = If(currentRow?.RowIndex Is Nothing, 0, CInt(currentRow.RowIndex.Value))
         ProcessingExcel.Log("method MyRow.IncrementRowIndex result:" + result.ToString())
 
         Return result

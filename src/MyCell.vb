@@ -225,7 +225,7 @@ Public Class MyCell
                 If IsNothing(cell.CellFormula.FormulaType) = False Then
                     ProcessingExcel.Log("cell.CellFormula.FormulaType:" & cell.CellFormula.FormulaType.Value.ToString())
 
-                    If IsNothing(cell.CellFormula.FormulaType.Value = CellFormulaValues.Shared) = False Then
+                    If cell.CellFormula.FormulaType.Value = CellFormulaValues.Shared Then
                         ProcessingExcel.Log("*CellFormulaValues.Shared")
                         If IsNothing(cell.CellFormula.Reference) = False Then
                             ProcessingExcel.Log("cell.CellFormula.Reference:" & cell.CellFormula.Reference.Value)
@@ -238,14 +238,17 @@ Public Class MyCell
                         ProcessingExcel.Log("cell.CellFormula.Reference:" & cell.CellFormula.SharedIndex.Value.ToString())
                     Else
 
-
+                        ' An array formula's range holds its own cell, so it moves the same way.
+                        If IsNothing(cell.CellFormula.Reference) = False Then
+                            cell.CellFormula.Reference.Value = MyCell.CellFormulaIncrementRow(cell.CellFormula.Reference.Value, parStartIndex, parIncrementCount)
+                        End If
                     End If
                 End If
 
                 Dim tmpText As String = cell.CellFormula.Text.ToUpper()
-                ' Upper-casing lets lower-case references match the [A-Z] pattern; the stored
-                ' formula comes back fully upper-cased.
-                cell.CellFormula.Text = MyCell.CellFormulaIncrementRow(cell.CellFormula.Text.ToUpper(), parStartIndex, parIncrementCount)
+                ' References match in any case, so the formula keeps its own case and its text
+                ' literals.
+                cell.CellFormula.Text = MyCell.CellFormulaIncrementRow(cell.CellFormula.Text, parStartIndex, parIncrementCount)
             End If
 
 
@@ -500,6 +503,12 @@ Public Class MyCell
     End Function
 
     ''' <summary>
+    ''' What may follow a cell reference in a formula: no further digit, no "(" or "!", and an even
+    ''' number of quotes up to the end.
+    ''' </summary>
+    Private Const ReferenceEnd As String = "(?![\d(!])(?=(?:[^""]*""[^""]*"")*[^""]*$)"
+
+    ''' <summary>
     ''' Shifts by parIncrementCount every reference in the formula whose row is at or after
     ''' parStartIndex. Row-absolute ones such as A$5 move too. A formula with no references, or
     ''' one that throws, comes back unchanged.
@@ -509,8 +518,9 @@ Public Class MyCell
         Dim result As String = parCellFormula
 
         Try
-            ' C450 -> C460
-            Dim cellNamesArray As String() = (From M As Match In Regex.Matches(parCellFormula, "[A-Z]+[$]*\d+[$]*") Select M.Groups(0).Value).ToArray()
+            ' C450 -> C460. A reference is letters and digits in any case, not followed by a digit,
+            ' "(" or "!" as function and sheet names are, and outside the quotes of a text literal.
+            Dim cellNamesArray As String() = (From M As Match In Regex.Matches(parCellFormula, "(?<![A-Z])[A-Z]+[$]*\d+[$]*" & ReferenceEnd, RegexOptions.IgnoreCase) Select M.Groups(0).Value).ToArray()
 
             'C450 D450
 
@@ -552,7 +562,7 @@ Public Class MyCell
                 If sortArray(i, 0) > 0 Then
                     Dim tmpNewReference As String = MyCell.CellReferenceIncrementRow(sortArray(i, 1), parIncrementCount)
                     ProcessingExcel.Log("replace:" & sortArray(i, 1) & "->" & tmpNewReference)
-                    result = Regex.Replace(result, "(?<![A-Z])" & Regex.Escape(sortArray(i, 1)) & "(?!\d)", Function(m) tmpNewReference)
+                    result = Regex.Replace(result, "(?<![A-Z])" & Regex.Escape(sortArray(i, 1)) & ReferenceEnd, Function(m) tmpNewReference, RegexOptions.IgnoreCase)
                 End If
             Next
 

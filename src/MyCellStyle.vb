@@ -46,8 +46,8 @@ Public Class MyCellStyle
     ''' Если не существует конкретно такого стиля - то создается новый.
     ''' </summary>
     Private Sub CheckCellStyle()
-        ' Exceptions here are only logged, and callers go on with whatever StyleIndex the cell has
-        ' at that point.
+        ' Exceptions here are logged and passed on, so the callers report the failure instead of
+        ' editing a format other cells may share.
         Try
             Log("method MyCellStyle.CheckCellStyle")
 
@@ -65,10 +65,9 @@ Public Class MyCellStyle
                 Log("sheetData.Elements(Of Cell).Where(Function(c) c.StyleIndex.Value = cell.StyleIndex.Value).Count():" + sheetData.Descendants(Of Cell)().Where(Function(c) Not IsNothing(c.StyleIndex) AndAlso c.StyleIndex.Value = Me.cell.StyleIndex.Value).Count().ToString)
 
                 ' A style index used by more than one cell is shared, so it is cloned before
-                ' editing. If only this cell uses it, the format is edited in place. Only cells in
-                ' this worksheet's SheetData are counted, so a format also used on another sheet
-                ' counts as single here.
-                If sheetData.Descendants(Of Cell)().Where(Function(c) Not IsNothing(c.StyleIndex) AndAlso c.StyleIndex.Value = Me.cell.StyleIndex.Value).Count() > 1 Then
+                ' editing. If only this cell uses it, the format is edited in place. The cells of
+                ' every worksheet of the workbook are counted.
+                If Me.documentExcel.WorkbookPart.WorksheetParts.SelectMany(Function(p) p.Worksheet.Descendants(Of Cell)()).Where(Function(c) Not IsNothing(c.StyleIndex) AndAlso c.StyleIndex.Value = Me.cell.StyleIndex.Value).Count() > 1 Then
                     Log("StyleIndex many")
 
                     ' The new index is the old Count, which is the position the clone takes once
@@ -174,6 +173,7 @@ Public Class MyCellStyle
             End If
         Catch ex As Exception
             Log("MyCellStyle.CreateNewCellStyle exception: " + ex.Message)
+            Throw
         End Try
     End Sub
 
@@ -270,6 +270,8 @@ Public Class MyCellStyle
             End If
         Catch ex As Exception
             Log("MyCellStyle.CreateNewCellStyle exception: " + ex.Message)
+            ' SetNumberFormat then reports the failure instead of editing a shared format.
+            Throw
         End Try
     End Sub
 
@@ -500,10 +502,11 @@ Public Class MyCellStyle
 
             Log("font:" + (Not System.Object.ReferenceEquals(font, Nothing)).ToString)
 
-            ' Bold is added only when missing, so repeated calls leave a single element.
+            ' Bold is added only when missing, so repeated calls leave a single element. The
+            ' font's property setters put each element where the schema orders it.
             If font.Descendants(Of Bold).Count = 0 Then ' element append
                 Log("bold add: ok")
-                font.Append(New Bold())
+                font.Bold = New Bold()
             Else
                 Log("bold already")
             End If
@@ -541,7 +544,7 @@ Public Class MyCellStyle
 
             If font.Descendants(Of Italic).Count = 0 Then
                 Log("Italic add: ok")
-                font.Append(New Italic())
+                font.Italic = New Italic()
             Else
                 Log("Italic already")
             End If
@@ -581,7 +584,7 @@ Public Class MyCellStyle
 
             If font.Descendants(Of Underline).Count = 0 Then
                 Log("Underline add: ok")
-                font.Append(New Underline())
+                font.Underline = New Underline()
             Else
                 Log("Underline already")
             End If
@@ -632,7 +635,7 @@ Public Class MyCellStyle
 
             If font.Descendants(Of Color).Count = 0 Then ' element append - color
                 Log("add color: ok")
-                font.Append(New Color())
+                font.Color = New Color()
             End If
 
             ' Only the first Color is set. The "FF" prefix makes the color opaque, so parColor
@@ -672,7 +675,7 @@ Public Class MyCellStyle
 
             If font.Descendants(Of FontSize).Count = 0 Then ' element append - FontSize
                 Log("add FontSize: ok")
-                font.Append(New FontSize())
+                font.FontSize = New FontSize()
             End If
 
             ' Only the first FontSize is changed, and the value is in points.
@@ -713,7 +716,7 @@ Public Class MyCellStyle
 
             If font.Descendants(Of FontName).Count = 0 Then ' element append - Font Name
                 Log("add FontSize: ok")
-                font.Append(New FontName())
+                font.FontName = New FontName()
             End If
 
             ' Only the first FontName is changed, and the name is stored as given.

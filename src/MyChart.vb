@@ -140,8 +140,8 @@ Public Class MyChart
             ' are.
             For Each tmpSer As DocumentFormat.OpenXml.Drawing.Charts.BarChartSeries In chart.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.BarChartSeries)()
                 ProcessingExcel.Log("tmpSer:")
-                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).First
-                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).First
+                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).FirstOrDefault
+                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).FirstOrDefault
 
                 If Not IsNothing(tmpCat) And Not IsNothing(tmpVal) Then
                     ProcessingExcel.Log("tmpCat: ok")
@@ -269,11 +269,11 @@ Public Class MyChart
                 Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
                 If Not IsNothing(TempTwoCellAnchor) Then
 
-                    'if we move backwards (negative delta) - check the first column in TwoCellAnchor
+                    'if we shrink (negative delta) - check the first column in TwoCellAnchor, so the right edge stops at the left one
                     If parColsOffsetCount < 0 Then
                         Dim FromMarkerColId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.ColumnId.Text)
-                        If FromMarkerColId < parColsOffsetCount Then
-                            parColsOffsetCount = FromMarkerColId
+                        If Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text) - FromMarkerColId < -parColsOffsetCount Then
+                            parColsOffsetCount = FromMarkerColId - Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text)
                         End If
                     End If
                     ProcessingExcel.Log("parColsOffsetCount:" & parColsOffsetCount.ToString)
@@ -305,11 +305,11 @@ Public Class MyChart
                 Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
                 If Not IsNothing(TempTwoCellAnchor) Then
 
-                    'if we move backwards (negative delta) - check the first row in TwoCellAnchor
+                    'if we shrink (negative delta) - check the first row in TwoCellAnchor, so the bottom edge stops at the top one
                     If parRowsOffsetCount < 0 Then
                         Dim FromMarkerRowId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text)
-                        If FromMarkerRowId < parRowsOffsetCount Then
-                            parRowsOffsetCount = FromMarkerRowId
+                        If Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) - FromMarkerRowId < -parRowsOffsetCount Then
+                            parRowsOffsetCount = FromMarkerRowId - Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text)
                         End If
                     End If
                     ProcessingExcel.Log("parRowsOffsetCount:" & parRowsOffsetCount.ToString)
@@ -342,8 +342,8 @@ Public Class MyChart
             ProcessingExcel.Log("BarChartSeries count:" & chart.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.BarChartSeries)().Count.ToString())
             For Each tmpSer As DocumentFormat.OpenXml.Drawing.Charts.BarChartSeries In chart.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.BarChartSeries)()
                 ProcessingExcel.Log("tmpSer:")
-                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).First
-                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).First
+                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).FirstOrDefault
+                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).FirstOrDefault
 
                 If Not IsNothing(tmpCat) And Not IsNothing(tmpVal) Then
                     ProcessingExcel.Log("tmpCat: ok")
@@ -400,8 +400,8 @@ Public Class MyChart
             ' Pie series are handled exactly like the bar series above.
             For Each tmpSer As DocumentFormat.OpenXml.Drawing.Charts.PieChartSeries In chart.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.PieChartSeries)()
                 ProcessingExcel.Log("tmpSer:")
-                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).First
-                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).First
+                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).FirstOrDefault
+                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).FirstOrDefault
 
                 If Not IsNothing(tmpCat) And Not IsNothing(tmpVal) Then
                     ProcessingExcel.Log("tmpCat: ok")
@@ -474,8 +474,8 @@ Public Class MyChart
                     End If
 
 
-                    Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSerNew.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).First
-                    Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSerNew.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).First
+                    Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSerNew.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).FirstOrDefault
+                    Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSerNew.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).FirstOrDefault
 
                     If Not IsNothing(tmpCat) And Not IsNothing(tmpVal) Then
                         ProcessingExcel.Log("tmpCat: ok")
@@ -517,8 +517,8 @@ Public Class MyChart
     Private Sub ClearChartCache()
         Try
             For Each tmpSer As DocumentFormat.OpenXml.Drawing.Charts.BarChartSeries In chart.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.BarChartSeries)()
-                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).First
-                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).First
+                Dim tmpCat As DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.CategoryAxisData).FirstOrDefault
+                Dim tmpVal As DocumentFormat.OpenXml.Drawing.Charts.Values = tmpSer.Descendants(Of DocumentFormat.OpenXml.Drawing.Charts.Values).FirstOrDefault
 
                 If Not IsNothing(tmpCat) And Not IsNothing(tmpVal) Then
                     Dim tmpStrRef As DocumentFormat.OpenXml.Drawing.Charts.StringReference = tmpCat.StringReference
@@ -576,13 +576,14 @@ Public Class MyChart
             ' The end cell's row digits are replaced by their value plus parRowsCount, and the
             ' start cell is kept. With sRangeEnd "B10" and parRowsCount 3, the end becomes "B13".
             ' A single-cell reference comes out as a two-cell range, so "B10" gives "B10:B13". If
-            ' the end cell has no digits, Integer.Parse throws, the catch logs it, and
-            ' parFormula.Text keeps its old value.
+            ' the end cell has no digits, Integer.Parse throws, the catch logs it and passes it
+            ' on to the caller, and parFormula.Text keeps its old value.
             parFormula.Text = sSheet & "!" & sRangeStart & ":" & Replace(sRangeEnd, sIncrementString, (Integer.Parse(sIncrementString) + parRowsCount).ToString(), 1)
             ProcessingExcel.Log("parFormula.Text (after):" & parFormula.Text)
 
         Catch ex As Exception
             ProcessingExcel.Log("method MyChart.AddRowIncrementToFormula exception: " & ex.Message)
+            Throw
         End Try
     End Sub
 

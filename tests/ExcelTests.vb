@@ -229,7 +229,21 @@ Public Class ExcelTests
             For Each border As Border In styles.Borders.Elements(Of Border)()
                 Assert.Equal({"left", "right", "top", "bottom", "diagonal"}, border.Elements().Select(Function(e) e.LocalName))
             Next
-            Assert.Empty(New DocumentFormat.OpenXml.Validation.OpenXmlValidator().Validate(doc).Where(Function(e) TypeOf e.Part Is WorkbookStylesPart AndAlso e.Path.XPath.Contains("x:borders")))
+            Assert.Empty(New DocumentFormat.OpenXml.Validation.OpenXmlValidator().Validate(doc).Where(Function(e) TypeOf e.Part Is WorkbookStylesPart))
+        End Using
+
+        ' Without the optional count of the cell formats the shared format can't be copied, so the
+        ' change fails instead of reaching every cell of the format.
+        Dim uncounted As String = NewPath("xlsx")
+        File.Copy(Fixture("template.xlsx"), uncounted)
+        Using doc = SpreadsheetDocument.Open(uncounted, True)
+            doc.WorkbookPart.WorkbookStylesPart.Stylesheet.CellFormats.Count = Nothing
+        End Using
+        Dim failing As New ProcessingExcel()
+        Assert.Equal("", failing.OpenDocument(uncounted, target, ""))
+        Assert.Equal(Errors.FunctionErrors.ERR_000_EXCEPTION, failing.GetWorkSheetObjectByIndex(0, "").GetCellObjectByRef("B1").GetStyleObject().SetFontItalic())
+        Using doc = SaveAndReopen(failing, target)
+            Assert.False(doc.WorkbookPart.WorkbookStylesPart.Stylesheet.Fonts.Descendants(Of Italic)().Any())
         End Using
     End Sub
 
@@ -263,22 +277,39 @@ Public Class ExcelTests
         Assert.Equal(Errors.FunctionErrors.ERR_001_NOT_FOUND, sheet1.GetRowObject(8).CopyRowStyleAndFormat(40, True, True))
         Using doc = SaveAndReopen(excel, target)
             Dim rows = Sheet(doc).Descendants(Of Row)().ToList()
-            Assert.Equal({1UI, 2UI, 3UI, 5UI, 7UI, 8UI}, rows.Select(Function(r) r.RowIndex.Value))
+            Assert.Equal({1UI, 2UI, 3UI, 4UI, 5UI, 7UI, 8UI}, rows.Select(Function(r) r.RowIndex.Value))
             Assert.Equal(30.0, rows(2).Height.Value)
             Assert.True(rows(2).CustomHeight.Value)
-            Assert.Equal({"A7", "B7"}, rows(4).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
-            Assert.Equal(1UI, rows(4).Elements(Of Cell)().First().StyleIndex.Value)
-            Assert.Equal(CellValues.String, rows(4).Elements(Of Cell)().First().DataType.Value)
+            Assert.Empty(rows(3).Elements(Of Cell)())
+            Assert.Equal({"A7", "B7"}, rows(5).Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+            Assert.Equal(1UI, rows(5).Elements(Of Cell)().First().StyleIndex.Value)
+            Assert.Equal(CellValues.String, rows(5).Elements(Of Cell)().First().DataType.Value)
         End Using
+
+        ' A row without an index, which the format allows, leaves the row object without a row.
+        Dim again As ProcessingExcel = OpenExcel(Nothing)
+        Dim sheet1Again As MyWorkSheet = again.GetWorkSheetObjectByIndex(0, "")
+        CType(sheet1Again.GetCellObjectByRef("A1").cell.Parent, Row).RowIndex = Nothing
+        Assert.Equal(0, sheet1Again.GetRowObject(3).IncrementRowIndex(3, 1))
+        again.CloseDocument()
     End Sub
 
     <Fact>
     Public Sub InsertRowsShiftsRowsFormulasLinksChartCalcChainAndDimension()
         Dim target As String = Nothing
         Dim excel As ProcessingExcel = OpenExcel(target)
-        Assert.Equal("", excel.GetWorkSheetObjectByIndex(0, "").InsertRows(3, 2))
+        Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
+        sheet1.GetCellObjectByRef("C5").InsertFormula("IF(B5>0,""Up by b4"",LOG10(b4))")
+        Dim arrayCell As MyCell = sheet1.GetCellObjectByRef("D4")
+        arrayCell.InsertFormula("SUM(B2:B4*B2:B4)")
+        arrayCell.cell.CellFormula.FormulaType = CellFormulaValues.Array
+        arrayCell.cell.CellFormula.Reference = "D4"
+        Assert.Equal("", sheet1.InsertRows(3, 2))
         Using doc = SaveAndReopen(excel, target)
             Dim worksheet As Worksheet = Sheet(doc)
+            ' References move in any case; text literals and function names stay as written.
+            Assert.Equal("IF(B7>0,""Up by b4"",LOG10(b6))", CellOf(doc, "C7").CellFormula.Text)
+            Assert.Equal({"SUM(B2:B6*B2:B6)", "D6"}, {CellOf(doc, "D6").CellFormula.Text, CellOf(doc, "D6").CellFormula.Reference.Value})
             Assert.Equal({1UI, 2UI, 3UI, 4UI, 5UI, 6UI, 7UI}, worksheet.Descendants(Of Row)().Select(Function(r) r.RowIndex.Value))
             Assert.Equal("South", CellOf(doc, "A5").CellValue.Text)
             Assert.Equal("SUM(B2:B6)", CellOf(doc, "B7").CellFormula.Text)
@@ -321,16 +352,20 @@ Public Class ExcelTests
         Dim excel As ProcessingExcel = OpenExcel(target, "charts.xlsx")
         Dim sheet1 As MyWorkSheet = excel.GetWorkSheetObjectByIndex(0, "")
         Dim err As String = ""
-        Assert.Equal("", sheet1.GetChartObjectByName("Cost Chart", err).MoveVerticallyByRows(2))
+        Dim cost As MyChart = sheet1.GetChartObjectByName("Cost Chart", err)
+        Assert.Equal("", cost.MoveVerticallyByRows(2))
+        ' Shrinking by more than the chart spans stops the far edge at the near one.
+        Assert.Equal("", cost.ChangeVerticalSize(-15))
+        Assert.Equal("", cost.ChangeHorizontalSize(-8))
         Assert.Null(sheet1.GetChartObjectByIndex(2, err))
         Assert.NotEqual("", err)
         Dim sales As MyChart = sheet1.GetChartObjectByIndex(0, err)
         Assert.Equal("", sales.MoveVerticallyByRows(-5))
         Assert.Equal("", sales.MoveHorizontallyByCols(-5))
         Using doc = SaveAndReopen(excel, target)
-            Assert.Equal({"Sales Chart 0-10", "Cost Chart 22-32"}, AnchorRows(doc))
-            Dim salesAnchor = Sheet(doc).WorksheetPart.DrawingsPart.WorksheetDrawing.Elements(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor)().First()
-            Assert.Equal({"0", "6"}, {salesAnchor.FromMarker.ColumnId.Text, salesAnchor.ToMarker.ColumnId.Text})
+            Assert.Equal({"Sales Chart 0-10", "Cost Chart 22-22"}, AnchorRows(doc))
+            Dim anchors = Sheet(doc).WorksheetPart.DrawingsPart.WorksheetDrawing.Elements(Of DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor)().ToList()
+            Assert.Equal({"0", "6", "4", "4"}, anchors.SelectMany(Function(a) {a.FromMarker.ColumnId.Text, a.ToMarker.ColumnId.Text}))
         End Using
     End Sub
 
