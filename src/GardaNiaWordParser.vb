@@ -42,12 +42,13 @@ Public Class MyTable
                 ' Width is matched on purpose so that it produces no CSS.
                 If TypeOf (element) Is TableCellWidth Then
                 ElseIf TypeOf (element) Is Shading Then
-                    If Not (CType(element, Shading).Fill.ToString = "") Then
+                    If Not (CType(element, Shading).Fill.ToString = "" Or CType(element, Shading).Fill.ToString.ToLower() = "auto") Then
                         result &= "background-color:#" & CType(element, Shading).Fill.ToString & ";"
                         ProcessingWord.Log("set background-color:" & CType(element, Shading).Fill.ToString)
                     End If
                 ElseIf TypeOf (element) Is TableCellVerticalAlignment Then
-                    result &= "vertical-align:" & CType(element, TableCellVerticalAlignment).Val.ToString & ";"
+                    ' Word's "center" is CSS's "middle".
+                    result &= "vertical-align:" & Replace(CType(element, TableCellVerticalAlignment).Val.ToString, "center", "middle") & ";"
 
                 End If
             Next
@@ -226,7 +227,8 @@ Public Class MyTextStyle
                         font_family = CType(element, RunFonts).Ascii.ToString
                     End If
                 ElseIf TypeOf (element) Is Bold Then
-                    font_weight = "bold"
+                    ' A bold element set to false turns off the bold of a style.
+                    font_weight = If(CType(element, Bold).Val Is Nothing OrElse CType(element, Bold).Val.Value, "bold", "normal")
                 ElseIf TypeOf (element) Is Italic Then
                     font_style = "italic"
                 ElseIf TypeOf (element) Is Color Then
@@ -239,10 +241,11 @@ Public Class MyTextStyle
                     End If
                 ElseIf TypeOf (element) Is FontSizeComplexScript Then
                 ElseIf TypeOf (element) Is Underline Then
-                    text_decoration = "underline"
+                    text_decoration = If(CType(element, Underline).Val IsNot Nothing AndAlso CType(element, Underline).Val.Value = UnderlineValues.None, "", "underline")
                 ElseIf TypeOf (element) Is Justification Then
                     If Not (IsNothing((CType(element, Justification).Val))) Then
-                        text_align = CType(element, Justification).Val.ToString
+                        ' Word's "both" is CSS's "justify".
+                        text_align = Replace(CType(element, Justification).Val.ToString, "both", "justify")
                     End If
                 ElseIf TypeOf (element) Is SpacingBetweenLines Then
                     If ((CType(element, SpacingBetweenLines).After) IsNot Nothing) Then
@@ -325,7 +328,7 @@ Public Class MyTextStyle
             If Not (font_family = "") Then
                 textProperties.Append(New OpenXmlElement() {New RunFonts() With {.Ascii = font_family, .HighAnsi = font_family, .ComplexScript = font_family}})
             End If
-            If Not (font_weight = "") Then
+            If Not (font_weight = "" Or font_weight.ToLower() = "normal") Then
                 textProperties.Append(New OpenXmlElement() {New Bold()})
             End If
             If Not (font_style = "") Then
@@ -353,11 +356,13 @@ Public Class MyTextStyle
                 End Select
             End If
 
+            ' Both paddings go into one spacing element.
             If Not (padding_bottom = "") Then
                 textProperties.Append(New OpenXmlElement() {New SpacingBetweenLines() With {.After = MultiplicationIntegerString(padding_bottom, 24)}})
             End If
             If Not (padding_top = "") Then
-                textProperties.Append(New OpenXmlElement() {New SpacingBetweenLines() With {.Before = MultiplicationIntegerString(padding_top, 24)}})
+                If textProperties.GetFirstChild(Of SpacingBetweenLines)() Is Nothing Then textProperties.Append(New SpacingBetweenLines())
+                textProperties.GetFirstChild(Of SpacingBetweenLines)().Before = MultiplicationIntegerString(padding_top, 24)
             End If
 
         Catch ex As Exception
@@ -385,8 +390,9 @@ Public Class MyTextStyle
     End Function
 
     ''' <summary>
-    ''' This is the reverse of ScaleIntegerString. "10" with scale 24 gives "240". Only plain
-    ''' integer text is converted; anything else passes through unchanged.
+    ''' This is the reverse of ScaleIntegerString. "10" or "10px" with scale 24 gives "240". Only
+    ''' plain integer text, in pixels or without a unit, is converted; anything else passes
+    ''' through unchanged.
     ''' </summary>
     Function MultiplicationIntegerString(ByVal parValue As String, ByVal parScale As Integer) As String
         Dim result As String = parValue
@@ -394,7 +400,7 @@ Public Class MyTextStyle
             Return result
         End If
         Dim n As Integer
-        If Int32.TryParse(result, n) Then
+        If Int32.TryParse(Replace(result.ToLower(), "px", ""), n) Then
             n = System.Math.Round(n * parScale, 0)
             result = n
         End If

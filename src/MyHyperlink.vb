@@ -30,14 +30,14 @@ Public Class MyHyperlink
                 If isInHeader Then
                     ProcessingWord.Log("isHeader")
                     ProcessingWord.Log("document.MainDocumentPart.HeaderParts:" & (document.MainDocumentPart.HeaderParts Is Nothing))
-                    ' Only the first header part that has a relationship collection is searched,
-                    ' because the loop exits after it. If that part lacks the id, First throws and
-                    ' the catch returns an empty string.
+                    ' Only the header part that holds the hyperlink is searched, because the loop
+                    ' exits after it. If that part lacks the id, the link keeps its text without
+                    ' href.
                     For Each tmpHeaderPart As DocumentFormat.OpenXml.Packaging.HeaderPart In document.MainDocumentPart.HeaderParts
                         ProcessingWord.Log("#HEADER_PART")
-                        If Not tmpHeaderPart.HyperlinkRelationships Is Nothing Then
+                        If tmpHeaderPart.RootElement Is hyperlink.Ancestors(Of Header)().FirstOrDefault() Then
                             ProcessingWord.Log("Not tmpHeaderPart.HyperlinkRelationships Is Nothing")
-                            hyperlinkRel = tmpHeaderPart.HyperlinkRelationships.Where(Function(hl As DocumentFormat.OpenXml.Packaging.HyperlinkRelationship) hl.Id = hyperlink.Id).First()
+                            hyperlinkRel = tmpHeaderPart.HyperlinkRelationships.Where(Function(hl As DocumentFormat.OpenXml.Packaging.HyperlinkRelationship) hl.Id = hyperlink.Id).FirstOrDefault()
                             ProcessingWord.Log("hyperlinkRel init 1")
                             Exit For
                         End If
@@ -46,7 +46,7 @@ Public Class MyHyperlink
                     ProcessingWord.Log("not isHeader")
                     If Not document.MainDocumentPart.HyperlinkRelationships Is Nothing Then
                         hyperlinkRel =
-                    document.MainDocumentPart.HyperlinkRelationships.Where(Function(hl As DocumentFormat.OpenXml.Packaging.HyperlinkRelationship) hl.Id = hyperlink.Id).First()
+                    document.MainDocumentPart.HyperlinkRelationships.Where(Function(hl As DocumentFormat.OpenXml.Packaging.HyperlinkRelationship) hl.Id = hyperlink.Id).FirstOrDefault()
                         ProcessingWord.Log("hyperlinkRel init 2")
                     End If
 

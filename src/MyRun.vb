@@ -41,10 +41,9 @@ Public Class MyRun
         ' The caller's Run itself is kept, not a copy.
         run = parRun
         isInHeader = parIsInHeader
-        ' runProperties is read once here. GetStyleFromRunProperties puts a new clone on
-        ' run.RunProperties without updating this field, and
-        ' GetStyleFromParagraphMarkRunProperties does the same when the run had none. GetAsHTML
-        ' and IsRunPropertiesEqual go on using whatever this field holds.
+        ' runProperties is read here, and again whenever GetStyleFromRunProperties or
+        ' GetStyleFromParagraphMarkRunProperties puts new properties on the run. GetAsHTML and
+        ' IsRunPropertiesEqual use this field.
         runProperties = run.RunProperties
     End Sub
 
@@ -250,10 +249,10 @@ Public Class MyRun
                         Dim part As DocumentFormat.OpenXml.Packaging.ImagePart
                         If isInHeader Then
                             ProcessingWord.Log("HEADER")
-                            ' Header pictures are looked up in the first header part only. With no
-                            ' header part, First throws, the inner Catch logs it, and this drawing
-                            ' adds nothing.
-                            part = (Linq.Enumerable.First(document.MainDocumentPart.HeaderParts)).GetPartById(imageId)
+                            ' Header pictures are looked up in the header part that holds the run.
+                            ' Outside a header, First throws, the inner Catch logs it, and this
+                            ' drawing adds nothing.
+                            part = run.Ancestors(Of Header)().First().HeaderPart.GetPartById(imageId)
                         Else
                             ProcessingWord.Log("DOCUMENT")
                             part = document.MainDocumentPart.GetPartById(imageId)
@@ -282,10 +281,10 @@ Public Class MyRun
                     End If
                     If Not parentAlternateContentElement Is Nothing Then
                         For Each r As DocumentFormat.OpenXml.Wordprocessing.Run In parentAlternateContentElement.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Run)()
-                            ' Nested runs are wrapped without the header flag, so their pictures
-                            ' are looked up in the main document part even inside a header. Each
-                            ' nested run is rendered through GetAsHTML and gets its own span.
-                            GetTextInHtmlFormat &= (New MyRun(r)).GetAsHTML(document)
+                            ' Nested runs keep the header flag, so their pictures are looked up in
+                            ' the header's part. Each nested run is rendered through GetAsHTML and
+                            ' gets its own span.
+                            GetTextInHtmlFormat &= (New MyRun(r, isInHeader)).GetAsHTML(document)
                         Next
                     End If
                 End If
@@ -304,14 +303,16 @@ Public Class MyRun
         GetImageAsBase64String = ""
         Try
             If Not img Is Nothing Then
-                Dim newImage As System.Drawing.Image = System.Drawing.Image.FromStream(img.GetStream())
-                ProcessingWord.Log("1")
-                ' The PNG is made in memory, so the image part keeps its own bytes.
-                Dim pngStream As New IO.MemoryStream()
-                newImage.Save(pngStream, ImageFormat.Png)
-                ProcessingWord.Log("2")
-                GetImageAsBase64String = Convert.ToBase64String(pngStream.ToArray())
-                ProcessingWord.Log("5")
+                Using partStream As IO.Stream = img.GetStream(), newImage As System.Drawing.Image = System.Drawing.Image.FromStream(partStream)
+                    ProcessingWord.Log("1")
+                    ' The PNG is made in memory, so the image part keeps its own bytes.
+                    Using pngStream As New IO.MemoryStream()
+                        newImage.Save(pngStream, ImageFormat.Png)
+                        ProcessingWord.Log("2")
+                        GetImageAsBase64String = Convert.ToBase64String(pngStream.ToArray())
+                    End Using
+                    ProcessingWord.Log("5")
+                End Using
             End If
         Catch ex As Exception
             ProcessingWord.Log("MyRun.GetImageAsBase64String exception: " & ex.Message)
@@ -369,7 +370,7 @@ Public Class MyRun
                         Dim part As DocumentFormat.OpenXml.Packaging.ImagePart
                         If isInHeader Then
                             ProcessingWord.Log("HEADER")
-                            part = (Linq.Enumerable.First(document.MainDocumentPart.HeaderParts)).GetPartById(imageId)
+                            part = run.Ancestors(Of Header)().First().HeaderPart.GetPartById(imageId)
                         Else
                             ProcessingWord.Log("DOCUMENT")
                             part = document.MainDocumentPart.GetPartById(imageId)
@@ -398,12 +399,12 @@ Public Class MyRun
                     End If
                     If Not parentAlternateContentElement Is Nothing Then
                         For Each r As DocumentFormat.OpenXml.Wordprocessing.Run In parentAlternateContentElement.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Run)()
-                            GetEmbededInHtmlFormat &= (New MyRun(r)).GetAsHTML(document)
+                            GetEmbededInHtmlFormat &= (New MyRun(r, isInHeader)).GetAsHTML(document)
                         Next
                         ' This wraps everything built so far for this run, including output from
                         ' earlier children, not only this AlternateContent. When only a Fallback
                         ' was found, myImageParameters is empty.
-                        GetEmbededInHtmlFormat = "<span " & myImageParameters & ">" & GetEmbededInHtmlFormat & "</span>"
+                        GetEmbededInHtmlFormat = "<span style=""" & myImageParameters & """>" & GetEmbededInHtmlFormat & "</span>"
                     End If
                 End If
             Next
@@ -461,6 +462,7 @@ Public Class MyRun
                 ' A deep clone is assigned so the source element stays in place and the two runs
                 ' never share one node. A Nothing argument keeps the current properties.
                 run.RunProperties = parPropertiesObject.CloneNode(True)
+                runProperties = run.RunProperties
             End If
         Catch ex As Exception
             ProcessingWord.Log("MyRun.GetStyleFromRunProperties exception: " & ex.Message)
@@ -475,6 +477,7 @@ Public Class MyRun
         Try
             If run.RunProperties Is Nothing Then
                 run.RunProperties = New DocumentFormat.OpenXml.Wordprocessing.RunProperties
+                runProperties = run.RunProperties
             Else
                 ' Existing properties are cleared first, so the run ends up with exactly the
                 ' paragraph mark's formatting. A Nothing argument leaves an empty RunProperties,

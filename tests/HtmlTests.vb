@@ -8,13 +8,31 @@ Public Class HtmlTests
     <Fact>
     Public Sub DocumentAsHtmlRendersHeaderNumberingTableAndLink()
         Dim target As String = Nothing
-        Dim html As String = OpenWord(target).GetDocumentAsHTML()
+        Dim word As ProcessingWord = OpenWord(target)
+        ' A text box in the header, wrapped in AlternateContent as Word writes it, holds a picture
+        ' of the header's own part.
+        Dim main As MainDocumentPart = word.environment.document.MainDocumentPart
+        Dim header As HeaderPart = main.HeaderParts.Single()
+        Dim picture As ImagePart = header.AddImagePart(ImagePartType.Png, "rIdHeaderPicture")
+        Using source = main.ImageParts.Single().GetStream()
+            picture.FeedData(source)
+        End Using
+        header.Header.Append(New Paragraph("<w:p xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main"" xmlns:mc=""http://schemas.openxmlformats.org/markup-compatibility/2006"" " &
+            "xmlns:wp=""http://schemas.openxmlformats.org/drawingml/2006/wordprocessingDrawing"" xmlns:a=""http://schemas.openxmlformats.org/drawingml/2006/main"" " &
+            "xmlns:wps=""http://schemas.microsoft.com/office/word/2010/wordprocessingShape"" xmlns:pic=""http://schemas.openxmlformats.org/drawingml/2006/picture"" " &
+            "xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships""><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:anchor><a:graphic>" &
+            "<a:graphicData uri=""http://schemas.microsoft.com/office/word/2010/wordprocessingShape""><wps:wsp><wps:txbx><w:txbxContent><w:p><w:r><w:drawing><wp:inline><a:graphic>" &
+            "<a:graphicData uri=""http://schemas.openxmlformats.org/drawingml/2006/picture""><pic:pic><pic:blipFill><a:blip r:embed=""rIdHeaderPicture""/></pic:blipFill></pic:pic>" &
+            "</a:graphicData></a:graphic></wp:inline></w:drawing></w:r></w:p></w:txbxContent></wps:txbx></wps:wsp></a:graphicData></a:graphic></wp:anchor></w:drawing></mc:Choice>" &
+            "</mc:AlternateContent></w:r></w:p>"))
+        Dim html As String = word.GetDocumentAsHTML()
+        Assert.Contains("<span style=""position:relative;""><img style=""position:relative;"" src=""data:image/png;base64,iVBORw0KGgo", html)
         Assert.StartsWith("<div id=""0A000001""  style=""position:relative;""><span >Header </span><span  id=""bs_10"" name=""HeadMark"">[</span>", html)
         Assert.Contains("<span id=""numbering_1_"">1.</span> <span >First</span>", html)
         Assert.Contains("<span id=""numbering_2_"">2.</span> <span >Second</span>", html)
         Assert.Contains("<div id=""00000004"" num_counter = ""2.1."" style=""position:relative;""><span id=""numbering_2_1_"">2.1.</span> <span >Sub</span></div>", html)
         Assert.Contains("<div id=""00000006""  style=""text-align:center;position:relative;""><a href=""http://example.com/"" >link</a></div>", html)
-        Assert.Contains("<table><tr><td style=""background-color:#FFFF00;vertical-align:center;border-top: 0.5pt solid #000000; border-bottom: 0.5pt solid #000000; border-left: 0.5pt solid black; border-right: 0.5pt solid #000000;"">", html)
+        Assert.Contains("<table><tr><td style=""background-color:#FFFF00;vertical-align:middle;border-top: 0.5pt solid #000000; border-bottom: 0.5pt solid #000000; border-left: 0.5pt solid black; border-right: 0.5pt solid #000000;"">", html)
         Assert.Contains("<td style=""border-top: 1.5pt double #FF0000; border-bottom: 0.5pt solid #000000;", html)
         Assert.Contains("<span >cell text</span></div></td></tr></table>", html)
         Assert.Contains("<span  id=""be_7"" name=""Html"">]</span><img style=""position:relative;"" src=""data:image/png;base64,iVBORw0KGgo", html)
@@ -145,11 +163,16 @@ Public Class HtmlTests
         Dim target As String = Nothing
         Dim word As ProcessingWord = OpenWord(target)
         Dim paragraph As MyParagraph = word.GetParagraphsListObject().GetParagraphObject("00000001")
-        Assert.Equal("", paragraph.ChangeAsHTML("<div><span style=""font-weight:bold"">New</span><span> text</span><br></div>"))
+        Assert.Equal("", paragraph.ChangeAsHTML("<div><span style=""font-weight:bold;padding-top:5px;padding-bottom:10px"">New</span><span> text</span><br></div>"))
         Using doc = SaveAndReopen(word, target)
             Dim runs As List(Of Run) = doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().First().Elements(Of Run)().ToList()
             Assert.Equal({"New", " text", ""}, runs.Select(Function(r) r.InnerText))
             Assert.NotNull(runs(0).RunProperties.Bold)
+            ' Both paddings, given in pixels, go into one spacing element.
+            Dim spacing = System.Text.RegularExpressions.Regex.Matches(runs(0).RunProperties.OuterXml, "<w:spacing [^>]*>")
+            Assert.Equal(1, spacing.Count)
+            Assert.Contains("w:before=""120""", spacing(0).Value)
+            Assert.Contains("w:after=""240""", spacing(0).Value)
             Assert.Null(runs(1).RunProperties.Bold)
             Assert.Single(runs(2).Elements(Of Break)())
         End Using

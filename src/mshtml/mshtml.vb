@@ -9,9 +9,10 @@ Namespace Global.mshtml
 
 ''' <summary>
 ''' The Guid must match the COM interface ID, or casting a live MSHTML object to this interface
-''' fails.
+''' fails. The interfaces here declare only the members the project calls, so each one is bound
+''' through IDispatch by its DispId, never by its place in the interface's table.
 ''' </summary>
-<ComImport(), System.Reflection.DefaultMember("item"), Guid("3050F21F-98B5-11CF-BB82-00AA00BDCE0B")> _
+<ComImport(), InterfaceType(ComInterfaceType.InterfaceIsIDispatch), System.Reflection.DefaultMember("item"), Guid("3050F21F-98B5-11CF-BB82-00AA00BDCE0B")> _
 Public Interface IHTMLElementCollection
     Inherits System.Collections.IEnumerable
 
@@ -31,7 +32,7 @@ Public Interface IHTMLElementCollection
 
 End Interface
 
-<ComImport(), Guid("3050F25E-98B5-11CF-BB82-00AA00BDCE0B")> _
+<ComImport(), InterfaceType(ComInterfaceType.InterfaceIsIDispatch), Guid("3050F25E-98B5-11CF-BB82-00AA00BDCE0B")> _
 Public Interface IHTMLStyle
 
     <DispId(-2147413094)> Property fontFamily() As String
@@ -57,14 +58,14 @@ Public Interface IHTMLStyle
  
 End Interface
  
-<ComImport, Guid("3050F485-98B5-11CF-BB82-00AA00BDCE0B")> _
+<ComImport, InterfaceType(ComInterfaceType.InterfaceIsIDispatch), Guid("3050F485-98B5-11CF-BB82-00AA00BDCE0B")> _
 Public Interface IHTMLDocument3
 
     <DispId(&H43F)> Function getElementsByTagName(<MarshalAs(UnmanagedType.BStr), [In]> ByVal v As String) As <MarshalAs(UnmanagedType.Interface)> IHTMLElementCollection
      
 End Interface
 
-<ComImport, Guid("3050F1FF-98B5-11CF-BB82-00AA00BDCE0B")> _
+<ComImport, InterfaceType(ComInterfaceType.InterfaceIsIDispatch), Guid("3050F1FF-98B5-11CF-BB82-00AA00BDCE0B")> _
 Public Interface IHTMLElement
   
     <DispId(-2147417110)> Property id() As <MarshalAs(UnmanagedType.BStr)> String
@@ -78,7 +79,7 @@ Public Interface IHTMLElement
 End Interface
 
 
-<ComImport, Guid("332C4425-26CB-11D0-B483-00C04FD90119")> _
+<ComImport, InterfaceType(ComInterfaceType.InterfaceIsIDispatch), Guid("332C4425-26CB-11D0-B483-00C04FD90119")> _
 Public Interface IHTMLDocument2
     Inherits IHTMLDocument
 
