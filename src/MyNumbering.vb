@@ -103,11 +103,11 @@ Public Class MyNumbering
 
     ''' <summary>
     ''' A level missing its start value, format or text, or a repeated level index, throws here. The
-    ''' levels read before it are kept and the rest are skipped.
+    ''' levels read before it are kept and the rest are skipped. The multi-level type is optional.
     ''' </summary>
     Public Sub GetAbstractNumProperties(ByRef parAbstractNum As AbstractNum)
         Try
-            multiLevelType = parAbstractNum.MultiLevelType.Val.ToString()
+            If parAbstractNum.MultiLevelType IsNot Nothing Then multiLevelType = parAbstractNum.MultiLevelType.Val.ToString()
             For Each lvl As Level In parAbstractNum.Descendants(Of Level)()
 
                 Dim levelIndex As Integer = lvl.LevelIndex

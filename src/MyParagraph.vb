@@ -34,12 +34,12 @@ Partial Public Class MyParagraph
     Sub New(ByRef parEnviroment As DocumentEnvironment, ByVal parParagraphId As String, Optional parSourceType As String = "document")
         Try
             environment = parEnviroment
-            ' Lookup in the document body ignores case, while the paragraph map needs an exact
-            ' key. When nothing matches, paragraph stays Nothing and the other methods return
-            ' ERR_001 or an empty result.
+            ' Lookup in the document body ignores case and paragraphs without an ID, while the
+            ' paragraph map needs an exact key. When nothing matches, paragraph stays Nothing and
+            ' the other methods return ERR_001 or an empty result.
             If parSourceType.ToLower = "document" Then
                 paragraph = (From par In environment.document.MainDocumentPart.RootElement.Descendants(Of Paragraph)
-                             Where par.ParagraphId.ToString.ToUpper = parParagraphId.ToUpper).First
+                             Where par.ParagraphId IsNot Nothing AndAlso par.ParagraphId.ToString.ToUpper = parParagraphId.ToUpper).First
             Else
                 If environment.paragraphsMap.ContainsKey(parParagraphId) Then
                     paragraph = environment.paragraphsMap(parParagraphId)
@@ -128,7 +128,7 @@ Partial Public Class MyParagraph
     ''' </summary>
     Public Function GetId() As String
         Dim ReturnValue As String = ""
-        If paragraph.ParagraphId IsNot Nothing Then
+        If paragraph IsNot Nothing AndAlso paragraph.ParagraphId IsNot Nothing Then
             ReturnValue = paragraph.ParagraphId.ToString
         End If
 
@@ -346,8 +346,6 @@ Partial Public Class MyParagraph
 
         Dim ReturnValue As String = ""
 
-        parIsNumperingListItem = True
-
         Log("private method Insert() * begin, parSourceText:" & parSourceText)
 
         If paragraph Is Nothing Then
@@ -402,9 +400,10 @@ Partial Public Class MyParagraph
                             isRunPropertiesExists = True
                         End If
 
+                        ' Numbering that comes from the style goes with the copy's style.
                         If Not isRunPropertiesExists Then
-                            If paragraph.ParagraphProperties.ParagraphStyleId IsNot Nothing Then
-                                paragraph.ParagraphProperties.ParagraphStyleId.Remove()
+                            If newMyParagraph.paragraph.ParagraphProperties.ParagraphStyleId IsNot Nothing Then
+                                newMyParagraph.paragraph.ParagraphProperties.ParagraphStyleId.Remove()
                             End If
 
                         End If
@@ -598,9 +597,12 @@ Partial Public Class MyParagraph
         iPosBegin = ReturnValue.IndexOf("xmlns")
         While iPosBegin > 0
             iPosEnd = ReturnValue.IndexOf("""", iPosBegin + 1)
-            iPosEnd = ReturnValue.IndexOf("""", iPosEnd + 1)
+            If iPosEnd > 0 Then iPosEnd = ReturnValue.IndexOf("""", iPosEnd + 1)
             If iPosBegin > 0 And iPosEnd > 0 Then
                 ReturnValue = ReturnValue.Replace(ReturnValue.Substring(iPosBegin, (iPosEnd - iPosBegin) + 1), "")
+            Else
+                ' An "xmlns" without two quotes after it is left, and the search ends.
+                Exit While
             End If
 
             iPosBegin = ReturnValue.IndexOf("xmlns")
@@ -1187,10 +1189,10 @@ Partial Public Class MyParagraph
         Dim ReturnValue As Boolean = False
         Try
             ' First throws when no paragraph matches, and the catch turns that into False, so any
-            ' exception here reads as not found. The match ignores case and covers only the main
-            ' document part, so headers and footers are not searched.
+            ' exception here reads as not found. The match ignores case and paragraphs without an
+            ' ID, and covers only the main document part, so headers and footers are not searched.
             Dim par = (From p As Paragraph In environment.document.MainDocumentPart.RootElement.Descendants(Of Paragraph)
-                      Where p.ParagraphId.ToString.ToUpper = parId.ToUpper).First
+                      Where p.ParagraphId IsNot Nothing AndAlso p.ParagraphId.ToString.ToUpper = parId.ToUpper).First
             If par IsNot Nothing Then
                 ReturnValue = True
             End If
@@ -1214,12 +1216,12 @@ Partial Public Class MyParagraph
                     tmpNumberingProperties = tmpPreviousParagraph.ParagraphProperties.NumberingProperties
                     Exit Do
                 Else
-                    If Not paragraph.ParagraphProperties.ParagraphStyleId Is Nothing Then
-                        If Not paragraph.ParagraphProperties.ParagraphStyleId Is Nothing Then
+                    If Not tmpPreviousParagraph.ParagraphProperties.ParagraphStyleId Is Nothing Then
+                        If Not tmpPreviousParagraph.ParagraphProperties.ParagraphStyleId Is Nothing Then
                             Dim stylePart As StyleDefinitionsPart = environment.document.MainDocumentPart.StyleDefinitionsPart
                             If Not stylePart Is Nothing Then
                                 Dim tmpStyle As Style = (From st As Style In stylePart.Styles.Elements(Of Style)()
-                                            Where st.StyleId = paragraph.ParagraphProperties.ParagraphStyleId.Val.ToString AndAlso st.Type.Value = StyleValues.Paragraph).FirstOrDefault
+                                            Where st.StyleId = tmpPreviousParagraph.ParagraphProperties.ParagraphStyleId.Val.ToString AndAlso st.Type.Value = StyleValues.Paragraph).FirstOrDefault
 
                                 If Not tmpStyle Is Nothing Then
                                     If Not tmpStyle.StyleParagraphProperties Is Nothing Then

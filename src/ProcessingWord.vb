@@ -243,7 +243,8 @@ GET_OUT:
                 If parBarCodeFontName.ToUpper = currentFont.Name.Value.ToUpper Then
                     Log("BARCODE FONT!!!")
                     bBarCodeFontExists = True
-                    Dim fontPart As FontPart = environment.document.MainDocumentPart.FontTablePart.GetPartById(currentFont.EmbedRegularFont.Id)
+                    ' A font listed without an embedded regular face has no part.
+                    Dim fontPart As FontPart = If(currentFont.EmbedRegularFont Is Nothing, Nothing, environment.document.MainDocumentPart.FontTablePart.GetPartById(currentFont.EmbedRegularFont.Id))
                     If fontPart Is Nothing Then
                         Log("Part is NOTHING")
                     Else
@@ -278,9 +279,10 @@ GET_OUT:
                         End If
 
                         Log("begin")
-                        Dim sTmpRelationShip As String = "rMyId1"
-                        ' The new font part is registered under a fixed relationship id.
-                        Dim newPart As FontPart = environment.document.MainDocumentPart.FontTablePart.AddFontPart(FontPartType.FontOdttf, sTmpRelationShip)
+                        ' The new font part is registered under a relationship id that is free in
+                        ' the font table.
+                        Dim newPart As FontPart = environment.document.MainDocumentPart.FontTablePart.AddFontPart(FontPartType.FontOdttf)
+                        Dim sTmpRelationShip As String = environment.document.MainDocumentPart.FontTablePart.GetIdOfPart(newPart)
                         Log("create new part:ok")
                         Log("partId:" + sTmpRelationShip)
                         Dim fontStream As New FileStream(sFontFilePath, FileMode.Open, FileAccess.Read)

@@ -111,6 +111,8 @@ Public Class HtmlTests
     Public Sub NumberingCountsOnAndRestartsDeeperLevels()
         Dim target As String = Nothing
         Dim word As ProcessingWord = OpenWord(target)
+        ' The multi-level type is optional.
+        word.environment.document.MainDocumentPart.NumberingDefinitionsPart.Numbering.Descendants(Of MultiLevelType)().Single().Remove()
         Dim numbering As New MyNumbering(word.environment.document, 1)
         Assert.Equal("1.", numbering.GetNumberingPreffix(0))
         Assert.Equal("1.1.", numbering.GetNumberingPreffix(1))

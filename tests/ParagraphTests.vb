@@ -58,9 +58,11 @@ Public Class ParagraphTests
     Public Sub InsertsNewParagraphsFromTextAndXml()
         Dim target As String = Nothing
         Dim word As ProcessingWord = OpenWord(target)
-        Dim paragraph As MyParagraph = word.GetParagraphsListObject().GetParagraphObject("00000002")
+        Dim list As MyParagraphsList = word.GetParagraphsListObject()
+        Dim paragraph As MyParagraph = list.GetParagraphObject("00000002")
         Dim newId As String = ""
         Assert.Equal("", paragraph.InsertAsTextBefore(newId, "Before", True))
+        Assert.Equal("", list.GetParagraphObject("00000003").InsertAsTextAfter("", "Plain", False))
         Assert.StartsWith("7777", newId)
         Dim freeId As String = "12345678"
         Assert.Equal("", paragraph.InsertAsTextAfter(freeId, "After", True))
@@ -74,8 +76,11 @@ Public Class ParagraphTests
             Assert.Equal({"Hello ACME", "Before", "<w:p>not xml", "First", "FromXML", "After", "Second"}, all.Take(7))
             Dim fromXml As Paragraph = doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().ElementAt(4)
             Assert.Single(fromXml.Descendants(Of Break)())
-            ' A copy keeps the paragraph's properties, numbering included.
+            ' A copy keeps the paragraph's properties, numbering included unless it is no list item.
             Assert.NotNull(fromXml.ParagraphProperties.NumberingProperties)
+            Dim plain As Paragraph = doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().ElementAt(7)
+            Assert.Equal("Plain", plain.InnerText)
+            Assert.Null(plain.ParagraphProperties.NumberingProperties)
         End Using
     End Sub
 
@@ -139,6 +144,15 @@ Public Class ParagraphTests
             Dim secondCell As TableCell = body.Descendants(Of TableCell)().ElementAt(1)
             Assert.Equal("", secondCell.Elements(Of Paragraph)().Single().InnerText)
         End Using
+
+        ' Without the list, a paragraph without an id stands before the ones asked for.
+        Dim again As ProcessingWord = OpenWord(Nothing)
+        again.environment.document.MainDocumentPart.Document.Body.PrependChild(New Paragraph(New Run(New Text("Lead"))))
+        Dim direct As New MyParagraph(again.environment, "00000009")
+        Assert.Equal("", direct.ChangeId("00000002"))
+        Assert.Equal("0E010002", direct.GetId())
+        Assert.Equal("", New MyParagraph(again.environment, "FFFFFFFF").GetId())
+        again.CloseDocument()
     End Sub
 
 End Class

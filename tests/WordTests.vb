@@ -88,6 +88,8 @@ Public Class WordTests
         Try
             Dim target As String = Nothing
             Dim word As ProcessingWord = OpenWord(target)
+            ' The font table lists Arial without embedding it.
+            Assert.Equal("", word.AddBarCode("Listed", "*1*", "Arial", 12))
             Assert.Equal("", word.AddBarCode("Doc 42", "*42*", "BarFont", 12))
             Using doc = SaveAndReopen(word, target)
                 Assert.DoesNotContain(doc.MainDocumentPart.FontTablePart.Fonts.Elements(Of Font)(), Function(f) f.Name.Value = "BarFont")
