@@ -272,8 +272,9 @@ Public Class MyChart
                     'if we shrink (negative delta) - check the first column in TwoCellAnchor, so the right edge stops at the left one
                     If parColsOffsetCount < 0 Then
                         Dim FromMarkerColId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.ColumnId.Text)
-                        If Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text) - FromMarkerColId < -parColsOffsetCount Then
-                            parColsOffsetCount = FromMarkerColId - Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text)
+                        Dim ToMarkerColId As Integer = Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text)
+                        If ToMarkerColId - FromMarkerColId < -parColsOffsetCount Then
+                            parColsOffsetCount = FromMarkerColId - ToMarkerColId
                         End If
                     End If
                     ProcessingExcel.Log("parColsOffsetCount:" & parColsOffsetCount.ToString)
@@ -308,8 +309,9 @@ Public Class MyChart
                     'if we shrink (negative delta) - check the first row in TwoCellAnchor, so the bottom edge stops at the top one
                     If parRowsOffsetCount < 0 Then
                         Dim FromMarkerRowId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text)
-                        If Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) - FromMarkerRowId < -parRowsOffsetCount Then
-                            parRowsOffsetCount = FromMarkerRowId - Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text)
+                        Dim ToMarkerRowId As Integer = Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text)
+                        If ToMarkerRowId - FromMarkerRowId < -parRowsOffsetCount Then
+                            parRowsOffsetCount = FromMarkerRowId - ToMarkerRowId
                         End If
                     End If
                     ProcessingExcel.Log("parRowsOffsetCount:" & parRowsOffsetCount.ToString)

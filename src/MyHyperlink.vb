@@ -36,7 +36,7 @@ Public Class MyHyperlink
                     For Each tmpHeaderPart As DocumentFormat.OpenXml.Packaging.HeaderPart In document.MainDocumentPart.HeaderParts
                         ProcessingWord.Log("#HEADER_PART")
                         If tmpHeaderPart.RootElement Is hyperlink.Ancestors(Of Header)().FirstOrDefault() Then
-                            ProcessingWord.Log("Not tmpHeaderPart.HyperlinkRelationships Is Nothing")
+                            ProcessingWord.Log("header part of the hyperlink")
                             hyperlinkRel = tmpHeaderPart.HyperlinkRelationships.Where(Function(hl As DocumentFormat.OpenXml.Packaging.HyperlinkRelationship) hl.Id = hyperlink.Id).FirstOrDefault()
                             ProcessingWord.Log("hyperlinkRel init 1")
                             Exit For
