@@ -116,19 +116,18 @@ Public Class MyChart
             ProcessingExcel.Log("method MyChart.IncrementRowIndex:")
 
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
-                If Not IsNothing(TempTwoCellAnchor) Then
+                If Not IsNothing(chartAnchor) Then
 
                     ' FromMarker and ToMarker are tested separately, so an anchor that spans
                     ' parRowIndexStart grows instead of moving. Marker rows count from 0 and
                     ' parRowIndexStart from 1: from row id 3 to row id 10, with start 5 and
                     ' increment 2, gives from 3 to 12.
-                    If Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text) + 1 >= parRowIndexStart Then
-                        TempTwoCellAnchor.FromMarker.RowId.Text = (Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text) + parIncrementRowsCount).ToString
+                    If Integer.Parse(chartAnchor.FromMarker.RowId.Text) + 1 >= parRowIndexStart Then
+                        chartAnchor.FromMarker.RowId.Text = (Integer.Parse(chartAnchor.FromMarker.RowId.Text) + parIncrementRowsCount).ToString
                         ProcessingExcel.Log("increment row in anchor (FromMarker)")
                     End If
-                    If Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) + 1 >= parRowIndexStart Then
-                        TempTwoCellAnchor.ToMarker.RowId.Text = (Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) + parIncrementRowsCount).ToString
+                    If Integer.Parse(chartAnchor.ToMarker.RowId.Text) + 1 >= parRowIndexStart Then
+                        chartAnchor.ToMarker.RowId.Text = (Integer.Parse(chartAnchor.ToMarker.RowId.Text) + parIncrementRowsCount).ToString
                         ProcessingExcel.Log("increment row in anchor (ToMarker)")
                     End If
                 Else
@@ -186,25 +185,24 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.MoveVerticallyByRows:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
-                If Not IsNothing(TempTwoCellAnchor) Then
+                If Not IsNothing(chartAnchor) Then
 
                     'if we move backwards (negative delta) - check the first row in TwoCellAnchor, so the chart stops at row 0
                     If parRowsOffsetCount < 0 Then
-                        Dim FromMarkerRowId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text)
+                        Dim FromMarkerRowId As Integer = Integer.Parse(chartAnchor.FromMarker.RowId.Text)
                         If FromMarkerRowId < -parRowsOffsetCount Then
                             parRowsOffsetCount = -FromMarkerRowId
                         End If
                     End If
                     ProcessingExcel.Log("parRowsOffsetCount:" & parRowsOffsetCount.ToString)
 
-                    ProcessingExcel.Log("FromMarker.RowId:" & TempTwoCellAnchor.FromMarker.RowId.Text)
-                    TempTwoCellAnchor.FromMarker.RowId.Text = (Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text) + parRowsOffsetCount).ToString
-                    ProcessingExcel.Log("FromMarker.RowId new:" & TempTwoCellAnchor.FromMarker.RowId.Text)
+                    ProcessingExcel.Log("FromMarker.RowId:" & chartAnchor.FromMarker.RowId.Text)
+                    chartAnchor.FromMarker.RowId.Text = (Integer.Parse(chartAnchor.FromMarker.RowId.Text) + parRowsOffsetCount).ToString
+                    ProcessingExcel.Log("FromMarker.RowId new:" & chartAnchor.FromMarker.RowId.Text)
 
-                    ProcessingExcel.Log("ToMarker.RowId:" & TempTwoCellAnchor.ToMarker.RowId.Text)
-                    TempTwoCellAnchor.ToMarker.RowId.Text = (Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) + parRowsOffsetCount).ToString
-                    ProcessingExcel.Log("ToMarker.RowId new:" & TempTwoCellAnchor.ToMarker.RowId.Text)
+                    ProcessingExcel.Log("ToMarker.RowId:" & chartAnchor.ToMarker.RowId.Text)
+                    chartAnchor.ToMarker.RowId.Text = (Integer.Parse(chartAnchor.ToMarker.RowId.Text) + parRowsOffsetCount).ToString
+                    ProcessingExcel.Log("ToMarker.RowId new:" & chartAnchor.ToMarker.RowId.Text)
                 Else
                     result = "TwoCellAnchor not found!"
                     ProcessingExcel.Log("TwoCellAnchor: not found!")
@@ -225,25 +223,24 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.MoveHorizontallyByCols:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
-                If Not IsNothing(TempTwoCellAnchor) Then
+                If Not IsNothing(chartAnchor) Then
 
                     'if we move backwards (negative delta) - check the first column in TwoCellAnchor, so the chart stops at column 0
                     If parColsOffsetCount < 0 Then
-                        Dim FromMarkerColId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.ColumnId.Text)
+                        Dim FromMarkerColId As Integer = Integer.Parse(chartAnchor.FromMarker.ColumnId.Text)
                         If FromMarkerColId < -parColsOffsetCount Then
                             parColsOffsetCount = -FromMarkerColId
                         End If
                     End If
                     ProcessingExcel.Log("parColsOffsetCount:" & parColsOffsetCount.ToString)
 
-                    ProcessingExcel.Log("FromMarker.ColumnId:" & TempTwoCellAnchor.FromMarker.ColumnId.Text)
-                    TempTwoCellAnchor.FromMarker.ColumnId.Text = (Integer.Parse(TempTwoCellAnchor.FromMarker.ColumnId.Text) + parColsOffsetCount).ToString
-                    ProcessingExcel.Log("FromMarker.ColumnId new:" & TempTwoCellAnchor.FromMarker.ColumnId.Text)
+                    ProcessingExcel.Log("FromMarker.ColumnId:" & chartAnchor.FromMarker.ColumnId.Text)
+                    chartAnchor.FromMarker.ColumnId.Text = (Integer.Parse(chartAnchor.FromMarker.ColumnId.Text) + parColsOffsetCount).ToString
+                    ProcessingExcel.Log("FromMarker.ColumnId new:" & chartAnchor.FromMarker.ColumnId.Text)
 
-                    ProcessingExcel.Log("ToMarker.ColumnId:" & TempTwoCellAnchor.ToMarker.ColumnId.Text)
-                    TempTwoCellAnchor.ToMarker.ColumnId.Text = (Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text) + parColsOffsetCount).ToString
-                    ProcessingExcel.Log("ToMarker.ColumnId new:" & TempTwoCellAnchor.ToMarker.ColumnId.Text)
+                    ProcessingExcel.Log("ToMarker.ColumnId:" & chartAnchor.ToMarker.ColumnId.Text)
+                    chartAnchor.ToMarker.ColumnId.Text = (Integer.Parse(chartAnchor.ToMarker.ColumnId.Text) + parColsOffsetCount).ToString
+                    ProcessingExcel.Log("ToMarker.ColumnId new:" & chartAnchor.ToMarker.ColumnId.Text)
 
                 Else
                     result = "TwoCellAnchor not found!"
@@ -266,22 +263,21 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.ChangeHorizontalSize:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
-                If Not IsNothing(TempTwoCellAnchor) Then
+                If Not IsNothing(chartAnchor) Then
 
                     'if we shrink (negative delta) - check the first column in TwoCellAnchor, so the right edge stops at the left one
                     If parColsOffsetCount < 0 Then
-                        Dim FromMarkerColId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.ColumnId.Text)
-                        Dim ToMarkerColId As Integer = Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text)
+                        Dim FromMarkerColId As Integer = Integer.Parse(chartAnchor.FromMarker.ColumnId.Text)
+                        Dim ToMarkerColId As Integer = Integer.Parse(chartAnchor.ToMarker.ColumnId.Text)
                         If ToMarkerColId - FromMarkerColId < -parColsOffsetCount Then
                             parColsOffsetCount = FromMarkerColId - ToMarkerColId
                         End If
                     End If
                     ProcessingExcel.Log("parColsOffsetCount:" & parColsOffsetCount.ToString)
 
-                    ProcessingExcel.Log("ToMarker.ColumnId:" & TempTwoCellAnchor.ToMarker.ColumnId.Text)
-                    TempTwoCellAnchor.ToMarker.ColumnId.Text = (Integer.Parse(TempTwoCellAnchor.ToMarker.ColumnId.Text) + parColsOffsetCount).ToString
-                    ProcessingExcel.Log("ToMarker.ColumnId new:" & TempTwoCellAnchor.ToMarker.ColumnId.Text)
+                    ProcessingExcel.Log("ToMarker.ColumnId:" & chartAnchor.ToMarker.ColumnId.Text)
+                    chartAnchor.ToMarker.ColumnId.Text = (Integer.Parse(chartAnchor.ToMarker.ColumnId.Text) + parColsOffsetCount).ToString
+                    ProcessingExcel.Log("ToMarker.ColumnId new:" & chartAnchor.ToMarker.ColumnId.Text)
                 Else
                     result = "TwoCellAnchor not found!"
                     ProcessingExcel.Log("TwoCellAnchor: not found!")
@@ -303,22 +299,21 @@ Public Class MyChart
         Try
             ProcessingExcel.Log("method MyChart.ChangeVerticalSize:")
             If Not IsNothing(worksheetDrawing) Then
-                Dim TempTwoCellAnchor As DocumentFormat.OpenXml.Drawing.Spreadsheet.TwoCellAnchor = chartAnchor
-                If Not IsNothing(TempTwoCellAnchor) Then
+                If Not IsNothing(chartAnchor) Then
 
                     'if we shrink (negative delta) - check the first row in TwoCellAnchor, so the bottom edge stops at the top one
                     If parRowsOffsetCount < 0 Then
-                        Dim FromMarkerRowId As Integer = Integer.Parse(TempTwoCellAnchor.FromMarker.RowId.Text)
-                        Dim ToMarkerRowId As Integer = Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text)
+                        Dim FromMarkerRowId As Integer = Integer.Parse(chartAnchor.FromMarker.RowId.Text)
+                        Dim ToMarkerRowId As Integer = Integer.Parse(chartAnchor.ToMarker.RowId.Text)
                         If ToMarkerRowId - FromMarkerRowId < -parRowsOffsetCount Then
                             parRowsOffsetCount = FromMarkerRowId - ToMarkerRowId
                         End If
                     End If
                     ProcessingExcel.Log("parRowsOffsetCount:" & parRowsOffsetCount.ToString)
 
-                    ProcessingExcel.Log("ToMarker.RowId:" & TempTwoCellAnchor.ToMarker.RowId.Text)
-                    TempTwoCellAnchor.ToMarker.RowId.Text = (Integer.Parse(TempTwoCellAnchor.ToMarker.RowId.Text) + parRowsOffsetCount).ToString
-                    ProcessingExcel.Log("ToMarker.RowId new:" & TempTwoCellAnchor.ToMarker.RowId.Text)
+                    ProcessingExcel.Log("ToMarker.RowId:" & chartAnchor.ToMarker.RowId.Text)
+                    chartAnchor.ToMarker.RowId.Text = (Integer.Parse(chartAnchor.ToMarker.RowId.Text) + parRowsOffsetCount).ToString
+                    ProcessingExcel.Log("ToMarker.RowId new:" & chartAnchor.ToMarker.RowId.Text)
                 Else
                     result = "TwoCellAnchor not found!"
                     ProcessingExcel.Log("TwoCellAnchor: not found!")
