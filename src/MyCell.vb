@@ -72,7 +72,7 @@ Public Class MyCell
 
             ' With an empty reference, cell is left Nothing.
             If parCellReference <> "" Then
-                Dim iColumnName As String = MyCell.GetColumnName(parCellReference)
+                Dim sColumnName As String = MyCell.GetColumnName(parCellReference)
                 Dim iRowIndex As Integer = MyCell.GetRowIndex(parCellReference)
                 Dim sheetData As DocumentFormat.OpenXml.Spreadsheet.SheetData = worksheet.GetFirstChild(Of DocumentFormat.OpenXml.Spreadsheet.SheetData)()
                 Dim row As DocumentFormat.OpenXml.Spreadsheet.Row
@@ -87,7 +87,7 @@ Public Class MyCell
                     sheetData.InsertBefore(row, sheetData.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Row).FirstOrDefault(Function(r) r.RowIndex.Value > iRowIndex))
                 End If
 
-                If row.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell).Where(Function(c) c.CellReference.Value = iColumnName & iRowIndex).Count > 0 Then
+                If row.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell).Where(Function(c) c.CellReference.Value = sColumnName & iRowIndex).Count > 0 Then
                     cell = row.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell).Where(Function(c) c.CellReference.Value = parCellReference).First
                 Else
                     Dim tmpSibling As DocumentFormat.OpenXml.Spreadsheet.Cell = Nothing
@@ -96,7 +96,7 @@ Public Class MyCell
                         ' to three letters, ignoring case), and the new cell goes before it.
                         ' With no such cell, tmpSibling stays Nothing and InsertBefore appends
                         ' at the end of the row.
-                        If String.Compare(MyCell.GetColumnName(tmpCell.CellReference.Value).PadLeft(3), iColumnName.PadLeft(3), StringComparison.OrdinalIgnoreCase) > 0 Then
+                        If String.Compare(MyCell.GetColumnName(tmpCell.CellReference.Value).PadLeft(3), sColumnName.PadLeft(3), StringComparison.OrdinalIgnoreCase) > 0 Then
                             tmpSibling = tmpCell
                             Exit For
                         End If
@@ -245,7 +245,6 @@ Public Class MyCell
                     End If
                 End If
 
-                Dim tmpText As String = cell.CellFormula.Text.ToUpper()
                 ' References match in any case, so the formula keeps its own case and its text
                 ' literals.
                 cell.CellFormula.Text = MyCell.CellFormulaIncrementRow(cell.CellFormula.Text, parStartIndex, parIncrementCount)
@@ -278,7 +277,7 @@ Public Class MyCell
         Try
             ' Trims, and turns tabs and carriage returns into spaces; line feeds stay, so "a",
             ' CR, LF, "b" becomes "a", space, LF, "b".
-            parValue = Replace(Replace(Trim(New String(parValue)), vbTab, " "), vbCr, " ")
+            parValue = Replace(Replace(Trim(parValue), vbTab, " "), vbCr, " ")
             cell.CellValue = New DocumentFormat.OpenXml.Spreadsheet.CellValue(parValue)
             cell.DataType = New DocumentFormat.OpenXml.EnumValue(Of DocumentFormat.OpenXml.Spreadsheet.CellValues)(DocumentFormat.OpenXml.Spreadsheet.CellValues.String)
             ProcessingExcel.Log("cell value INSERT!")
@@ -340,7 +339,7 @@ Public Class MyCell
         ProcessingExcel.Log("method MyCell.InsertHyperlink, parText:" & parText & ", parURI:" & parURI)
         Try
             'https://www.codeproject.com/Articles/565799/OpenXML-SDK-How-to-work-with-hyperlinks
-            parText = Replace(Replace(Trim(New String(parText)), vbTab, " "), vbCr, " ")
+            parText = Replace(Replace(Trim(parText), vbTab, " "), vbCr, " ")
             ' The text is written before the URI is parsed, so an invalid or relative URI
             ' leaves the new text in place and returns ERR_000_EXCEPTION.
             cell.CellValue = New DocumentFormat.OpenXml.Spreadsheet.CellValue(parText)

@@ -195,8 +195,7 @@ Public Class MyCellStyle
 
                 curCellFormat = Me.stylesheet.CellFormats.ElementAt(Me.cell.StyleIndex.Value)
 
-                Dim Chck As Boolean = Not IsNothing(curCellFormat)
-                Log("cellStyle:" + Chck.ToString)
+                Log("cellStyle:" + (Not IsNothing(curCellFormat)).ToString)
 
                 ' The index is taken from Count before the append, so it is the position of the
                 ' clone appended next.

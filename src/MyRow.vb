@@ -32,7 +32,7 @@ Public Class MyRow
                 ProcessingExcel.Log("row found")
             Else
 
-                currentRow = New Row() : currentRow.RowIndex = CUInt(parRowIndex.ToString())
+                currentRow = New Row() : currentRow.RowIndex = CUInt(parRowIndex)
                 ' A missing row is inserted before the lowest row with a greater index, so
                 ' SheetData stays in ascending RowIndex order as the spreadsheet format expects;
                 ' otherwise it goes at the end.
@@ -139,7 +139,7 @@ Public Class MyRow
             'Скопируем стиль ячеек
             For Each referencedCell As Cell In sourceRow.Descendants(Of Cell)()
 
-                ProcessingExcel.Log("try copy:" + referencedCell.CellReference.ToString() + "->" + MyCell.GetColumnName(CType(referencedCell.CellReference, String)) + currentRow.RowIndex.ToString())
+                ProcessingExcel.Log("try copy:" + referencedCell.CellReference.ToString() + "->" + MyCell.GetColumnName(referencedCell.CellReference) + currentRow.RowIndex.ToString())
 
                 ' The target reference replaces the source row number with this row's index, for
                 ' example B5 with source 5 and current row 12 gives B12.

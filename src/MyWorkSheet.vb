@@ -135,29 +135,28 @@ Public Class MyWorkSheet
     ''' </summary>
     Public Function InsertRows(parInsertedRowIndex As Integer, parInsertedRowCount As Integer) As String
         Dim tmpRetFunc As String = ""
-        Dim tmpInsertedRowIndex As Integer = parInsertedRowIndex
 
         Try
-            ProcessingExcel.Log("method MyWorksheet.InsertRow, parInsertedRowIndex:" & tmpInsertedRowIndex.ToString + ", parInsertedRowCount:" & parInsertedRowCount)
+            ProcessingExcel.Log("method MyWorksheet.InsertRow, parInsertedRowIndex:" & parInsertedRowIndex.ToString + ", parInsertedRowCount:" & parInsertedRowCount)
 
             If Not IsNothing(worksheet.SheetDimension) Then 'update sheet dimension if exists
                 If Not IsNothing(worksheet.SheetDimension.Reference) Then
                     worksheet.SheetDimension.Reference.Value =
-                        MyCell.CellFormulaIncrementRow(worksheet.SheetDimension.Reference.Value, tmpInsertedRowIndex, parInsertedRowCount)
+                        MyCell.CellFormulaIncrementRow(worksheet.SheetDimension.Reference.Value, parInsertedRowIndex, parInsertedRowCount)
                 End If
             End If
 
             Dim tmpSheetData = worksheet.GetFirstChild(Of SheetData)() 'update sheet data
             ' Insert at 5 with count 3: rows 5 and up go to IncrementRowIndex and row 4 stays.
             ' A Row without RowIndex throws here and ends the whole insert.
-            For Each tmpRow As Row In tmpSheetData.Elements(Of Row)().Where(Function(r) r.RowIndex.Value >= tmpInsertedRowIndex)
+            For Each tmpRow As Row In tmpSheetData.Elements(Of Row)().Where(Function(r) r.RowIndex.Value >= parInsertedRowIndex)
                 ProcessingExcel.Log("RowIndex.Value:" & tmpRow.RowIndex.Value.ToString)
-                Dim tmpMyRow = (New MyRow(documentExcel, worksheet, tmpRow)).IncrementRowIndex(tmpInsertedRowIndex, parInsertedRowCount)
+                Call New MyRow(documentExcel, worksheet, tmpRow).IncrementRowIndex(parInsertedRowIndex, parInsertedRowCount)
             Next
 
             For Each tmpHyperlinks In worksheet.Descendants(Of Hyperlinks)() 'update hyperlinks
                 For Each tmpHyperlink In tmpHyperlinks.Descendants(Of Hyperlink)()
-                    If MyCell.GetRowIndex(tmpHyperlink.Reference) >= tmpInsertedRowIndex Then
+                    If MyCell.GetRowIndex(tmpHyperlink.Reference) >= parInsertedRowIndex Then
                         tmpHyperlink.Reference = MyCell.CellReferenceIncrementRow(tmpHyperlink.Reference, parInsertedRowCount)
                     End If
                 Next
@@ -168,7 +167,7 @@ Public Class MyWorkSheet
             Dim tmpChartCount As Integer = If(worksheet.WorksheetPart.DrawingsPart Is Nothing, 0, worksheet.WorksheetPart.DrawingsPart.ChartParts.Count())
             For index As Integer = 0 To tmpChartCount - 1 'update all anchors of worksheet
                 Dim tmpChart As New MyChart(documentExcel, worksheet, index)
-                tmpChart.IncrementRowIndex(tmpInsertedRowIndex, parInsertedRowCount)
+                tmpChart.IncrementRowIndex(parInsertedRowIndex, parInsertedRowCount)
             Next
 
             If Not IsNothing(documentExcel.WorkbookPart.CalculationChainPart) Then
@@ -183,7 +182,7 @@ Public Class MyWorkSheet
                     For Each tmpCC In documentExcel.WorkbookPart.CalculationChainPart.CalculationChain.Descendants(Of CalculationCell)()
                         If tmpCC.SheetId IsNot Nothing Then tmpChainSheetId = tmpCC.SheetId.Value.ToString()
                         ProcessingExcel.Log("tmpCC.CellReference:" & tmpCC.CellReference.Value)
-                        If tmpChainSheetId = sheetId AndAlso MyCell.GetRowIndex(tmpCC.CellReference.Value) >= tmpInsertedRowIndex Then
+                        If tmpChainSheetId = sheetId AndAlso MyCell.GetRowIndex(tmpCC.CellReference.Value) >= parInsertedRowIndex Then
                             ProcessingExcel.Log("* increment")
                             tmpCC.CellReference = MyCell.CellReferenceIncrementRow(tmpCC.CellReference, parInsertedRowCount)
                         Else
@@ -196,7 +195,7 @@ Public Class MyWorkSheet
 
             ' Runs last, once every existing row and reference has been moved out of these
             ' indices.
-            For tmpRowIndex As Integer = tmpInsertedRowIndex To tmpInsertedRowIndex + parInsertedRowCount 'add/ create the new inserted rows
+            For tmpRowIndex As Integer = parInsertedRowIndex To parInsertedRowIndex + parInsertedRowCount 'add/ create the new inserted rows
                 Dim rowLoop As New MyRow(documentExcel, worksheet, tmpRowIndex)
             Next
 
@@ -211,14 +210,10 @@ Public Class MyWorkSheet
     End Function
 
     Public Function GetCellObjectByName(parName As String) As MyCell
-        Dim tmpCell = New MyCell(documentExcel, worksheet, "", parName)
-
-        Return tmpCell
+        Return New MyCell(documentExcel, worksheet, "", parName)
     End Function
 
     Public Function GetCellObjectByRef(parRef As String) As MyCell
-        Dim tmpCell = New MyCell(documentExcel, worksheet, parRef, "")
-
-        Return tmpCell
+        Return New MyCell(documentExcel, worksheet, parRef, "")
     End Function
 End Class
