@@ -162,10 +162,6 @@ Public Class MyBookmark
         ' built without an exception.
         InsertText = ""
 
-        Try
-        Catch
-        End Try
-
         Dim arrParargaphs As String()
         Dim newRun As MyRun
         Dim header As String
@@ -270,14 +266,14 @@ Public Class MyBookmark
             If TypeOf bookmark Is BookmarkStart Then
                 ' Only the adjacent sibling is checked. A start with no following sibling counts
                 ' as empty.
-                Dim outerText As OpenXmlElement = CType(bookmark, OpenXmlElement).NextSibling
+                Dim outerText As OpenXmlElement = bookmark.NextSibling
                 If Not outerText Is Nothing Then
                     If Not TypeOf outerText Is BookmarkEnd Then
                         IsBookmarkTextEmpty = False
                     End If
                 End If
             Else
-                Dim outerText As OpenXmlElement = CType(bookmark, OpenXmlElement).PreviousSibling
+                Dim outerText As OpenXmlElement = bookmark.PreviousSibling
                 If Not outerText Is Nothing Then
                     If Not TypeOf outerText Is BookmarkStart Then
                         IsBookmarkTextEmpty = False
@@ -303,7 +299,7 @@ Public Class MyBookmark
             If parIsStart Then
                 parBookmark = environment.document.MainDocumentPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
             Else
-                parBookmark = environment.document.MainDocumentPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
+                parBookmark = environment.document.MainDocumentPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
             End If
 
             If Not parBookmark Is Nothing Then
@@ -319,7 +315,7 @@ Public Class MyBookmark
                     If parIsStart Then
                         parBookmark = objPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
                     Else
-                        parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
+                        parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
                     End If
 
                     If Not parBookmark Is Nothing Then
@@ -337,7 +333,7 @@ Public Class MyBookmark
                         If parIsStart Then
                             parBookmark = objPart.RootElement.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
                         Else
-                            parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
+                            parBookmark = objPart.RootElement.Descendants(Of BookmarkEnd)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
                         End If
 
                         If Not parBookmark Is Nothing Then
@@ -353,11 +349,11 @@ Public Class MyBookmark
                 ' Проверяем строки таблиц
                 If parBookmark Is Nothing Then
                     If environment.document.MainDocumentPart.RootElement.Descendants(Of AlternateContent)().Count > 0 Then
-                        For Each tableRow As AlternateContent In environment.document.MainDocumentPart.RootElement.Descendants(Of AlternateContent)
+                        For Each altContent As AlternateContent In environment.document.MainDocumentPart.RootElement.Descendants(Of AlternateContent)
                             If parIsStart Then
-                                parBookmark = tableRow.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
+                                parBookmark = altContent.Descendants(Of BookmarkStart)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
                             Else
-                                parBookmark = tableRow.Descendants(Of BookmarkEnd)().Where(Function(bmk) CType(bmk, BookmarkEnd).Id.ToString = parId).FirstOrDefault()
+                                parBookmark = altContent.Descendants(Of BookmarkEnd)().Where(Function(bmk) bmk.Id.ToString = parId).FirstOrDefault()
                             End If
 
                             If Not parBookmark Is Nothing Then

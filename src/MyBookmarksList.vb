@@ -181,8 +181,6 @@ Public Class MyBookmarksList
         Try
 
             Dim currentMyBook As BookmarkStart = Nothing
-            Dim bCorrupted As Boolean = False
-
             currentMyBook = GetBookmarkStartByName(parName)
 
             ' Unknown names give ERR_009. Otherwise the result is whatever
@@ -211,8 +209,6 @@ Public Class MyBookmarksList
         Try
 
             Dim currentMyBook As BookmarkStart = Nothing
-            Dim bCorrupted As Boolean = False
-
             currentMyBook = GetBookmarkStartByName(parName)
 
             ' Unknown names give ERR_009. Otherwise the result is whatever MyBookmark.Delete
@@ -347,7 +343,6 @@ Public Class MyBookmarksList
 
         Dim sResult As String = ""
         Dim currentMyBook As BookmarkStart
-        Dim bCorrupted As Boolean = False
 
         If IsBookmarkExists(parName) = False Then
             sResult = Errors.FunctionErrors.ERR_009_BOOKMARK_NOT_FOUND
@@ -358,7 +353,6 @@ Public Class MyBookmarksList
 
         Try
 
-            bCorrupted = False
             currentMyBook = GetBookmarkStartByName(parName)
 
             If currentMyBook Is Nothing Then
@@ -449,7 +443,6 @@ EXITTRY:
             altChunk.Id = sNewAltChunkID
 
             'insert AltChunk after MyBookmark
-            Dim bCorrupted As Boolean = False
             currentMyBook = GetBookmarkStartByName(parName)
 
             If Not currentMyBook Is Nothing Then
@@ -491,11 +484,11 @@ EXIT_TRY:
             Dim curImagePartType As DocumentFormat.OpenXml.Packaging.ImagePartType
             Dim imagePart As ImagePart
             Dim bm As System.Windows.Media.Imaging.BitmapImage
-            Dim bCorrupted As Boolean = False
+            Dim bInHeader As Boolean = False
 
             bookmarkMy = GetBookmarkStartByName(parName)
             ' A bookmark in a header takes the picture into that header's part.
-            bCorrupted = bookmarkMy.Ancestors(Of Header)().Any()
+            bInHeader = bookmarkMy.Ancestors(Of Header)().Any()
 
             Using fs = File.OpenRead(parSignaturePath)
                 bm = New System.Windows.Media.Imaging.BitmapImage()
@@ -567,7 +560,7 @@ EXIT_TRY:
             ProcessingWord.Log("#### InsertUserSignatureToDoc : " + parSignaturePath)
             ProcessingWord.Log("curImagePartType:" + curImagePartType.ToString)
 
-            If bCorrupted Then
+            If bInHeader Then
                 ProcessingWord.Log("Bookmark in HEADER part!")
                 imagePart = GetHeaderPartByBookmarkName(parName).AddImagePart(curImagePartType)
             Else
@@ -585,7 +578,7 @@ EXIT_TRY:
 
             ' The relationship id must come from the same part that owns the image part, or
             ' the Blip's Embed will not resolve.
-            If bCorrupted Then
+            If bInHeader Then
                 sCurRelationshipID = GetHeaderPartByBookmarkName(parName).GetIdOfPart(imagePart)
             Else
                 sCurRelationshipID = environment.document.MainDocumentPart.GetIdOfPart(imagePart)
@@ -634,7 +627,7 @@ EXIT_TRY:
 
             Dim picture As New DocumentFormat.OpenXml.Drawing.Pictures.Picture(nvPicProp, blipFill, spPr)
 
-            Dim inline1_Example = New Inline(New DocumentFormat.OpenXml.OpenXmlElement() {
+            Dim inlinePicture = New Inline(New DocumentFormat.OpenXml.OpenXmlElement() {
         New Extent() With {.Cx = widthEmus, .Cy = heightEmus},
         New EffectExtent() With {.LeftEdge = 0L, .TopEdge = 0L, .RightEdge = 0L, .BottomEdge = 0L},
         New DocProperties() With {.Id = bookmarkMy.Ancestors().Last().Descendants(Of DocProperties)().Select(Function(d) d.Id.Value).DefaultIfEmpty(0UI).Max() + 1UI, .Name = "SignaturePicture"},
@@ -646,7 +639,7 @@ EXIT_TRY:
                     ) With {.Uri = "http://schemas.openxmlformats.org/drawingml/2006/picture"})
                     }) With {.DistanceFromTop = 0UI, .DistanceFromBottom = 0UI, .DistanceFromLeft = 0UI, .DistanceFromRight = 0UI}
 
-            Dim drw As DocumentFormat.OpenXml.Wordprocessing.Drawing = New DocumentFormat.OpenXml.Wordprocessing.Drawing(New DocumentFormat.OpenXml.OpenXmlElement() {inline1_Example})
+            Dim drw As DocumentFormat.OpenXml.Wordprocessing.Drawing = New DocumentFormat.OpenXml.Wordprocessing.Drawing(New DocumentFormat.OpenXml.OpenXmlElement() {inlinePicture})
 
             If Not bookmarkMy Is Nothing Then
                 ' The picture run goes directly after the BookmarkStart, in front of any

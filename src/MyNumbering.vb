@@ -212,7 +212,7 @@ Public Class MyNumbering
         Dim result As String = parCounter.ToString()
         ProcessingWord.Log("GetLevelConterInCurrentFormat, parFormat:" & parFormat & ",parCounter:" & parCounter)
         Try
-            Dim tmpFormat = parFormat.ToString().ToUpper()
+            Dim tmpFormat = parFormat.ToUpper()
             If tmpFormat = "None".ToUpper() Then
                 result = ""
             ElseIf tmpFormat = "Decimal".ToUpper() Or tmpFormat = "LowerRoman".ToUpper() Then

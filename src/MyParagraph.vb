@@ -298,20 +298,13 @@ Partial Public Class MyParagraph
     Public Function InsertAsTextBefore(ByRef parParagraphId As String, _
                                        ByVal parSourceText As String, _
                                        ByVal parIsNumperingListItem As Boolean) As String
-        Dim ReturnValue As String = ""
-        ReturnValue = Insert(parParagraphId, parSourceText, "text", parIsNumperingListItem, "before", True)
-
-        Return ReturnValue
+        Return Insert(parParagraphId, parSourceText, "text", parIsNumperingListItem, "before", True)
     End Function
 
     Public Function InsertAsTextAfter(ByRef parParagraphId As String, _
                                       ByVal parSourceText As String, _
                                       ByVal parIsNumperingListItem As Boolean) As String
-        Dim ReturnValue As String = ""
-
-        ReturnValue = Insert(parParagraphId, parSourceText, "text", parIsNumperingListItem, "after", True)
-
-        Return ReturnValue
+        Return Insert(parParagraphId, parSourceText, "text", parIsNumperingListItem, "after", True)
     End Function
 
     Public Function InsertAsXMLBefore(ByRef parParagraphId As String, _
@@ -368,7 +361,7 @@ Partial Public Class MyParagraph
             ' The copy starts as a full clone of this paragraph, so it inherits its paragraph
             ' properties and style. Its runs are removed below and replaced with the new content.
             Dim newMyParagraph As New MyParagraph(environment, paragraph.CloneNode(True))
-            Dim isRunPropertiesExists As Boolean
+            Dim isNumberingPropertiesExists As Boolean
             Log("clone paragraph:ok")
 
             Log("parParagraphId (before ChangeId):" & parParagraphId)
@@ -392,16 +385,16 @@ Partial Public Class MyParagraph
             Else
                 If newMyParagraph.IsNumbering() Then
                     Log("need delete numbering")
-                    isRunPropertiesExists = False
+                    isNumberingPropertiesExists = False
                     If newMyParagraph.paragraph.ParagraphProperties IsNot Nothing Then
                         If newMyParagraph.paragraph.ParagraphProperties.NumberingProperties IsNot Nothing Then
                             ' Only the copy's direct numbering is removed here.
                             newMyParagraph.paragraph.ParagraphProperties.NumberingProperties.Remove()
-                            isRunPropertiesExists = True
+                            isNumberingPropertiesExists = True
                         End If
 
                         ' Numbering that comes from the style goes with the copy's style.
-                        If Not isRunPropertiesExists Then
+                        If Not isNumberingPropertiesExists Then
                             If newMyParagraph.paragraph.ParagraphProperties.ParagraphStyleId IsNot Nothing Then
                                 newMyParagraph.paragraph.ParagraphProperties.ParagraphStyleId.Remove()
                             End If
@@ -847,7 +840,7 @@ Partial Public Class MyParagraph
 
                     Log("Add new Run: OK")
                 Else
-                    ReturnValue = "004 XML parsing error"
+                    ReturnValue = Errors.FunctionErrors.ERR_004_XML_PARSE_ERROR
                     Log("ChangeAsXML Error:" & ReturnValue)
                     Return ReturnValue
                 End If
@@ -879,7 +872,7 @@ Partial Public Class MyParagraph
 
         Catch ex As Exception
             Log("method ChangeAsXML exception: " & ex.Message)
-            ReturnValue = "000 Exception in function"
+            ReturnValue = Errors.FunctionErrors.ERR_000_EXCEPTION
         End Try
 
 
@@ -899,17 +892,17 @@ Partial Public Class MyParagraph
         Try
             If IsNumbering() Then
                 Log("need delete numbering")
-                Dim isRunPropertiesExists As Boolean = False
+                Dim isNumberingPropertiesExists As Boolean = False
                 If paragraph.ParagraphProperties IsNot Nothing Then
                     ' Direct numbering properties are removed when present. Otherwise the
                     ' numbering came from the style, so the style reference is dropped, which also
                     ' drops the style's other formatting.
                     If paragraph.ParagraphProperties.NumberingProperties IsNot Nothing Then
                         paragraph.ParagraphProperties.NumberingProperties.Remove()
-                        isRunPropertiesExists = True
+                        isNumberingPropertiesExists = True
                     End If
 
-                    If Not isRunPropertiesExists Then
+                    If Not isNumberingPropertiesExists Then
                         If paragraph.ParagraphProperties.ParagraphStyleId IsNot Nothing Then
                             paragraph.ParagraphProperties.ParagraphStyleId.Remove()
                         End If

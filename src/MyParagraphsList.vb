@@ -21,7 +21,6 @@ Public Class MyParagraphsList
 
             Dim isDocumentChanged As Boolean = False
 
-            Dim paragraphNumber As Integer = 1
             paragraphs = New Dictionary(Of String, MyParagraph)()
 
             ' Descendants also reaches paragraphs nested in tables and other containers, in
@@ -53,8 +52,6 @@ Public Class MyParagraphsList
 
                 paragraphs.Add(currentParagraph.paragraph.ParagraphId.ToString(), currentParagraph)
                 docEnvironment.paragraphsMap(currentParagraph.paragraph.ParagraphId.ToString()) = currentParagraph.paragraph
-
-                paragraphNumber = paragraphNumber + 1
             Next
 
             ' The main part is saved only when at least one id was generated or replaced.
@@ -85,7 +82,7 @@ Public Class MyParagraphsList
                     parListXMLs = parListXMLs + parSep
                 End If
 
-                Dim currentParagraph As MyParagraph = paragraphs(parID.ToString)
+                Dim currentParagraph As MyParagraph = paragraphs(parID)
                 parListIDs = parListIDs + currentParagraph.GetId()
                 parListTexts = parListTexts + currentParagraph.GetAsText()
                 parListXMLs = parListXMLs + currentParagraph.GetAsXML()

@@ -201,14 +201,13 @@ Public Class MyRun
                         ' The VML shape is matched by its short type name. Its style attribute is
                         ' copied HTML-encoded into the img style.
                         If TypeName(ee) = "Shape" Then
-                            Dim style As String = ""
+                            Dim relationshipId As String = ""
                             Dim imageCSS As String = System.Net.WebUtility.HtmlEncode(CType(ee, DocumentFormat.OpenXml.Vml.Shape).Style.ToString)
                             For Each eeee As OpenXmlElement In ee.ChildElements
                                 If TypeOf eeee Is DocumentFormat.OpenXml.Vml.ImageData Then
-                                    style = CType(eeee, DocumentFormat.OpenXml.Vml.ImageData).RelationshipId
-                                    Dim p As ImagePart = document.MainDocumentPart.GetPartById(style)
+                                    relationshipId = CType(eeee, DocumentFormat.OpenXml.Vml.ImageData).RelationshipId
+                                    Dim p As ImagePart = document.MainDocumentPart.GetPartById(relationshipId)
                                     If Not p Is Nothing Then
-                                        Dim imageType As ImageFormat = ImageFormat.Emf
                                         Dim imageAsString As String = GetImageAsBase64String(p)
                                         If imageAsString <> "" Then
                                             GetTextInHtmlFormat &= "<img style=""" & imageCSS & """ src=""data:image/png;base64," & imageAsString & """/>"
@@ -270,7 +269,6 @@ Public Class MyRun
                     End Try
                 ElseIf TypeOf e Is DocumentFormat.OpenXml.AlternateContent Then
                     ProcessingWord.Log("* AlternateContent")
-                    Dim myImageParameters As String = ""
                     Dim parentAlternateContentElement As OpenXmlElement = Nothing
                     ' Only the first Choice is used, and the Fallback only when no Choice exists.
                     ' Both are searched at any depth below the AlternateContent.
@@ -334,14 +332,13 @@ Public Class MyRun
                     ProcessingWord.Log(" * EmbeddedObject")
                     For Each ee As OpenXmlElement In e.ChildElements
                         If TypeName(ee) = "Shape" Then
-                            Dim style As String = ""
+                            Dim relationshipId As String = ""
                             Dim imageCSS As String = System.Net.WebUtility.HtmlEncode(CType(ee, DocumentFormat.OpenXml.Vml.Shape).Style.ToString)
                             For Each eeee As OpenXmlElement In ee.ChildElements
                                 If TypeOf eeee Is DocumentFormat.OpenXml.Vml.ImageData Then
-                                    style = CType(eeee, DocumentFormat.OpenXml.Vml.ImageData).RelationshipId
-                                    Dim p As ImagePart = document.MainDocumentPart.GetPartById(style)
+                                    relationshipId = CType(eeee, DocumentFormat.OpenXml.Vml.ImageData).RelationshipId
+                                    Dim p As ImagePart = document.MainDocumentPart.GetPartById(relationshipId)
                                     If Not p Is Nothing Then
-                                        Dim imageType As ImageFormat = ImageFormat.Emf
                                         Dim imageAsString As String = GetImageAsBase64String(p)
                                         If imageAsString <> "" Then
                                             GetEmbededInHtmlFormat &= "<img style=""" & imageCSS & """ src=""data:image/png;base64," & imageAsString & """/>"

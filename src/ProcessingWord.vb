@@ -248,7 +248,7 @@ GET_OUT:
                     If fontPart Is Nothing Then
                         Log("Part is NOTHING")
                     Else
-                        Log("TypeName(tmpPart):" + TypeName(fontPart))
+                        Log("TypeName(fontPart):" + TypeName(fontPart))
                         Log("ContentType:" + fontPart.ContentType)
                     End If
                 End If
