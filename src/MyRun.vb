@@ -24,9 +24,8 @@ Public Class MyRun
     End Sub
 
     ''' <summary>
-    ''' Str0370
-    ''' </summary>
     ''' copy constructor
+    ''' </summary>
     Public Sub New(parMyRun As MyRun)
         ' The copy wraps a deep clone of the Run, so an edit through it leaves the original alone.
         ' isInHeader is not copied and stays False.
@@ -34,9 +33,6 @@ Public Class MyRun
         runProperties = run.RunProperties
     End Sub
 
-    ''' <summary>
-    ''' Str0343
-    ''' </summary>
     Public Sub New(ByRef parRun As DocumentFormat.OpenXml.Wordprocessing.Run, Optional parIsInHeader As Boolean = False)
         ' The caller's Run itself is kept, not a copy.
         run = parRun
@@ -47,9 +43,6 @@ Public Class MyRun
         runProperties = run.RunProperties
     End Sub
 
-    ''' <summary>
-    ''' Str0372
-    ''' </summary>
     Public Function IsRunPropertiesEqual(ByRef parRunProperties As DocumentFormat.OpenXml.Wordprocessing.RunProperties) As Boolean
 
         IsRunPropertiesEqual = False
@@ -71,9 +64,6 @@ Public Class MyRun
 
     End Function
 
-    ''' <summary>
-    ''' Str0347
-    ''' </summary>
     Public Function IsHaveBreak() As Boolean
         IsHaveBreak = False
         Try
@@ -419,9 +409,6 @@ Public Class MyRun
         GetPositionAsStyleCSS = "position:relative;"
     End Function
 
-    ''' <summary>
-    ''' Str1244
-    ''' </summary>
     Public Function GetAsHTML(ByRef document As WordprocessingDocument) As String
         GetAsHTML = ""
         Try
@@ -450,9 +437,6 @@ Public Class MyRun
         End Try
     End Function
 
-    ''' <summary>
-    ''' back to Str1211
-    ''' </summary>
     Public Sub GetStyleFromRunProperties(ByRef parPropertiesObject As DocumentFormat.OpenXml.Wordprocessing.RunProperties)
         Try
             If Not parPropertiesObject Is Nothing Then
@@ -467,9 +451,6 @@ Public Class MyRun
 
     End Sub
 
-    ''' <summary>
-    ''' back to Str1211
-    ''' </summary>
     Public Sub GetStyleFromParagraphMarkRunProperties(ByRef parPropertiesObject As DocumentFormat.OpenXml.Wordprocessing.ParagraphMarkRunProperties)
         Try
             If run.RunProperties Is Nothing Then
@@ -496,7 +477,7 @@ Public Class MyRun
     End Sub
 
     ''' <summary>
-    ''' Str0344 : get from parElement properties for text[Str0939]style and text[Str0940]value
+    ''' get from parElement properties for text style and text value
     ''' </summary>
     Public Sub SetFromHTMLElement(ByRef parElement As mshtml.IHTMLElement)
         ' Tag names are compared case-insensitively. Tags other than SPAN and BR add nothing.
