@@ -10,14 +10,6 @@ Namespace FileOrganizer
             Return New UniqueObjectList(Of T)
         End Function
 
-        Public Shared Function Import(parItems As IEnumerable(Of T)) As UniqueObjectList(Of T)
-            Dim result As New UniqueObjectList(Of T)
-            For Each item As T In parItems
-                result.AddObjectToList(item)
-            Next
-            Return result
-        End Function
-
         ''' <summary>
         ''' Nothing and objects already held are not added.
         ''' </summary>
