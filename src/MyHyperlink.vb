@@ -30,18 +30,13 @@ Public Class MyHyperlink
                 If isInHeader Then
                     ProcessingWord.Log("isHeader")
                     ProcessingWord.Log("document.MainDocumentPart.HeaderParts:" & (document.MainDocumentPart.HeaderParts Is Nothing))
-                    ' Only the header part that holds the hyperlink is searched, because the loop
-                    ' exits after it. If that part lacks the id, the link keeps its text without
-                    ' href.
-                    For Each tmpHeaderPart As DocumentFormat.OpenXml.Packaging.HeaderPart In document.MainDocumentPart.HeaderParts
-                        ProcessingWord.Log("#HEADER_PART")
-                        If tmpHeaderPart.RootElement Is hyperlink.Ancestors(Of Header)().FirstOrDefault() Then
-                            ProcessingWord.Log("header part of the hyperlink")
-                            hyperlinkRel = tmpHeaderPart.HyperlinkRelationships.Where(Function(hl As DocumentFormat.OpenXml.Packaging.HyperlinkRelationship) hl.Id = hyperlink.Id).FirstOrDefault()
-                            ProcessingWord.Log("hyperlinkRel init 1")
-                            Exit For
-                        End If
-                    Next
+                    ' Only the header part that holds the hyperlink is searched. If that part lacks
+                    ' the id, or the link is in no header, the link keeps its text without href.
+                    Dim ownHeader As Header = hyperlink.Ancestors(Of Header)().FirstOrDefault()
+                    If ownHeader IsNot Nothing Then
+                        hyperlinkRel = ownHeader.HeaderPart.HyperlinkRelationships.Where(Function(hl As DocumentFormat.OpenXml.Packaging.HyperlinkRelationship) hl.Id = hyperlink.Id).FirstOrDefault()
+                        ProcessingWord.Log("hyperlinkRel init 1")
+                    End If
                 Else
                     ProcessingWord.Log("not isHeader")
                     If Not document.MainDocumentPart.HyperlinkRelationships Is Nothing Then
